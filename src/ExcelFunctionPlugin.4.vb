@@ -13,7 +13,7 @@ Partial Public Class ExcelFunctionPlugin
     ''' </summary>
     Private Function excel_img(ByVal connect As String, ByVal save As String, ByVal quit As String, ByVal fileName As String, ByVal sheetName As String, ByVal rangeOUT As String, ByVal pathOUT As String) As String
 
-        Dim imageState As New ClipboardImageState()
+        Dim imageState As New ClipboardImageState(Nothing)
         initEXCEL()
         Dim excelApp As Microsoft.Office.Interop.Excel.Application = Nothing
         Dim workBk As Microsoft.Office.Interop.Excel.Workbook = Nothing
@@ -231,7 +231,7 @@ Partial Public Class ExcelFunctionPlugin
     ''' RenderOption carries both the mode and the font size.
     ''' </summary>
     Private Function excel_clipboard(ByVal connect As String, ByVal save As String, ByVal quit As String, ByVal fileName As String, ByVal sheetName As String, ByVal rangeOUT As String, ByVal RenderOption As Integer) As String
-        Dim copyState As New ClipboardCopyState()
+        Dim copyState As New ClipboardCopyState(Nothing)
         copyState.RangeAddress = rangeOUT
         copyState.Mode = RenderOption
         copyState.FontSize = 11
@@ -413,6 +413,177 @@ Partial Public Class ExcelFunctionPlugin
 
 
         Return String.Concat(Chr(34), copyState.Descriptor, Chr(34))
+    End Function
+
+#End Region
+
+#Region "noThreadPNG"
+    ''' <summary>
+    ''' Renders a range to a PNG at pathOUT on an STA thread and returns pathOUT in quotes.
+    ''' RenderOption carries both the mode and the font size, as in excel_clipboard.
+    ''' </summary>
+    Private Function excel_img_new(ByVal connect As String, ByVal save As String, ByVal quit As String, ByVal fileName As String, ByVal sheetName As String, ByVal rangeOUT As String, ByVal pathOUT As String, ByVal RenderOption As Integer) As String
+        Dim exportState As New ExportState(Nothing)
+        exportState.RangeAddress = rangeOUT
+        exportState.Key = pathOUT
+        exportState.Mode = RenderOption
+        exportState.Dpi = 11
+        If ((exportState.Mode > 3) And (exportState.Mode < 303)) Then
+            exportState.Dpi = exportState.Mode
+            exportState.Mode = 2
+        ElseIf (exportState.Mode > 303) Then
+            exportState.Dpi = exportState.Mode - 300
+            exportState.Mode = 3
+        End If
+        initEXCEL()
+
+        Dim excelApp As Microsoft.Office.Interop.Excel.Application = Nothing
+        Dim workBk As Microsoft.Office.Interop.Excel.Workbook = Nothing
+        Dim wb_name As String = IO.Path.GetFileName(fileName)
+        Dim sheetIndex As Integer
+        Dim excelCells As Microsoft.Office.Interop.Excel.Range
+        Try
+            If Not excelMain Is Nothing Then
+                excelApp = excelMain
+                Dim IsFound As Boolean = False
+                Dim wb_tmp As Object
+                For Each wb_tmp In excelApp.Workbooks
+                    If wb_tmp.Name = wb_name Then
+                        IsFound = True
+                        Exit For
+                    End If
+
+                Next
+
+                If IsFound Then
+                    workBk = excelApp.Workbooks(wb_name)
+                    If Not wb_list.Contains(workBk.Name) Then
+                        wb_list = wb_list + "*/\*" + workBk.Name + "- connected"
+                    End If
+                Else
+                    If Not (IO.File.Exists(fileName)) Then
+                        Throw New Exception("File doesn't exist" + fileName)
+                    Else
+                        workBk = excelApp.Workbooks.Open(fileName)
+                        If Not wb_list.Contains(workBk.Name) Then
+                            wb_list = wb_list + "*/\*" + workBk.Name + "- opened"
+                        End If
+                    End If
+
+                End If
+
+            ElseIf (System.Diagnostics.Process.GetProcessesByName("Excel").GetLength(0) > 0) Then
+                excelApp = GetObject(Class:="Excel.Application")
+                Dim IsFound As Boolean = False
+                Dim wb_tmp As Object
+                For Each wb_tmp In excelApp.Workbooks
+                    If wb_tmp.Name = wb_name Then
+                        IsFound = True
+                        Exit For
+                    End If
+
+                Next
+
+                If IsFound Then
+                    workBk = excelApp.Workbooks(wb_name)
+                    If Not wb_list.Contains(workBk.Name) Then
+                        wb_list = wb_list + "*/\*" + workBk.Name + "- connected"
+                    End If
+                Else
+
+
+                    If Not (IO.File.Exists(fileName)) Then
+                        Throw New Exception("File doesn't exist" + fileName)
+                    Else
+                        workBk = excelApp.Workbooks.Open(fileName)
+                        If Not wb_list.Contains(workBk.Name) Then
+                            wb_list = wb_list + "*/\*" + workBk.Name + "- opened"
+                        End If
+                    End If
+                End If
+            Else
+
+                If Not (IO.File.Exists(fileName)) Then
+                    Throw New Exception("File doesn't exist" + fileName)
+                Else
+
+                    excelApp = New Microsoft.Office.Interop.Excel.Application
+                    workBk = excelApp.Workbooks.Open(fileName)
+                    If Not wb_list.Contains(workBk.Name) Then
+                        wb_list = wb_list + "*/\*" + workBk.Name + "- opened"
+                    End If
+                End If
+
+
+            End If
+        Catch ex As Exception
+
+            If Not (IO.File.Exists(fileName)) Then
+
+                Throw New Exception("File doesn't exist" + fileName)
+            Else
+
+
+                workBk = Marshal.BindToMoniker(fileName)
+                excelApp = workBk.Parent
+                If Not wb_list.Contains(workBk.Name) Then
+                    wb_list = wb_list + "*/\*" + workBk.Name + "- opened"
+                End If
+            End If
+
+        End Try
+
+        excelMain = excelApp
+
+        '============================================================EXCEL
+
+        workBk.Activate()
+        excelApp.Windows(workBk.Name).Visible = True
+
+        If isVisible = "yes" AndAlso Not excelMain.Visible Then
+            excelMain.Visible = True
+        ElseIf isVisible = "no" AndAlso excelMain.Visible Then
+            excelMain.Visible = False
+        End If
+
+        excelApp.DisplayAlerts = False
+        If workBk Is Nothing Then
+            Throw New Exception("File doesn't exist" + fileName)
+        Else
+            exportState.Sheet = Nothing
+
+            If ((sheetName.StartsWith(Chr(34))) And (sheetName.EndsWith(Chr(34)))) Then
+                For Each sheetObj As Object In workBk.Worksheets
+                    If sheetObj.Name.Equals(sheetName.Replace(Chr(34), "")) Then
+                        exportState.Sheet = sheetObj
+                        Exit For
+                    End If
+                Next
+            ElseIf ((Int32.TryParse(sheetName, sheetIndex)) And (sheetIndex > 0) And (sheetIndex <= workBk.Worksheets.Count)) Then
+                exportState.Sheet = workBk.Worksheets.Item(sheetIndex)
+            End If
+            If exportState.Sheet Is Nothing Then
+                Throw New Exception("File doesn't exist" + fileName)
+            Else
+                excelCells = exportState.Sheet.Range(exportState.RangeAddress)
+                exportState.Sheet.Activate()
+
+                exportState.BaseColumnWidth = excelCells.Columns.Count
+                exportState.BaseRowHeight = excelCells.Rows.Count
+                exportState.ColumnIndex = 0
+                exportState.Attempts = 0
+                exportState.Copied = False
+                exportState.Done = False
+                Dim thdget_png = New Thread(AddressOf exportState.RenderRange)
+                thdget_png.SetApartmentState(ApartmentState.STA)
+                thdget_png.Start()
+                thdget_png.Join()
+
+                excelApp.DisplayAlerts = True
+            End If
+        End If
+
+        Return String.Concat(Chr(34), pathOUT, Chr(34))
     End Function
 
 #End Region

@@ -32,7 +32,7 @@ Partial Public Class ExcelFunctionPlugin : Implements IPluginHandleEvaluation, I
             New TermInfo("excel_EMF", TermType.Function, "excel_EMF(filename, sheetname, Output Range e.i. A1:A1, Render Option 0 - 1)"), _
             New TermInfo("excel_PNGv2", TermType.Function, "excel_PNGv2(filename, sheetname, Output Range e.i. A1:A1, Export path to PNG)"), _
             New TermInfo("excel_VISIBLE", TermType.Function, "excel_VISIBLE(is visible? (yes/no) as string)"), _
-            New TermInfo("excel_QUIT", TermType.Function, "excel_VISIBLE(close wb? (yes/no) as string, quit? (yes/no) as string, filename)")}
+            New TermInfo("excel_QUIT", TermType.Function, "excel_QUIT(close wb? (yes/no) as string, quit? (yes/no) as string, filename)")}
     End Function
 
 
