@@ -188,7 +188,7 @@ Dim wb_sheet_list As String = GlobalVariables.wb_list
                     ElseIf values(r + 1, c + 1) = -2146826252 Then                                    '"#NUM!" , [Display error code in A1 as #NUM! value -2146826252]
                         s(i) = """#NUM!"""
                     Else
-                        s(i) = """" & values(r + 1, c + 1).Text & """" ' without changes because of error values
+                        s(i) = """" & values(r + 1, c + 1).ToString() & """" ' without changes because of error values
                     End If
 
                 ElseIf IsNumeric(values(r + 1, c + 1).ToString()) Then

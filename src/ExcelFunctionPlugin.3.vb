@@ -194,7 +194,6 @@ Partial Public Class ExcelFunctionPlugin
             Throw New Exception("File doesn't exist" & fileName)
         End If
 
-        EX_WS.Range(cellIN)
         ' cellIN is the top-left corner, and the range grows to the array's size so the whole
         ' array is written at once.
         EX_WS.Range(cellIN).Resize(b.GetLength(0), b.GetLength(1)).Formula = b
@@ -242,7 +241,7 @@ Partial Public Class ExcelFunctionPlugin
                     ElseIf read_data(i + 1, k + 1) = -2146826252 Then
                         d_out(counter_out) = """#NUM!"""
                     Else
-                        d_out(counter_out) = """"c & read_data(i + 1, k + 1).Text & """"c
+                        d_out(counter_out) = """"c & read_data(i + 1, k + 1).ToString() & """"c
                     End If
                 ElseIf IsNumeric(read_data(i + 1, k + 1).ToString) Then
 

@@ -137,6 +137,7 @@ Partial Public Class ExcelFunctionPlugin
         ' Alerts are off so Excel dialogs do not block the automation; they are turned back on
         ' before returning.
         excelApp.DisplayAlerts = False
+        Try
         If workBk Is Nothing Then
             Throw New Exception("File doesn't exist" + fileName)
         Else
@@ -198,9 +199,8 @@ Partial Public Class ExcelFunctionPlugin
                 End If
 
                 If imageState.ImageCaptured Then
-                    ' OpenOrCreate writes from the start of the file without truncating it, so an
-                    ' existing longer file keeps its old trailing bytes.
-                    Using strm As New System.IO.FileStream(pathOUT, System.IO.FileMode.OpenOrCreate)
+                    ' Create truncates an existing file, so no old bytes remain after the PNG.
+                    Using strm As New System.IO.FileStream(pathOUT, System.IO.FileMode.Create)
                         imageState.CapturedImage.Save(strm, ImageFormat.Png)
                     End Using
                 End If
@@ -208,7 +208,9 @@ Partial Public Class ExcelFunctionPlugin
             End If
 
         End If
+        Finally
         excelApp.DisplayAlerts = True
+        End Try
         thdget_img = Nothing
         imageState.CapturedImage = Nothing
         imageState.Attempts = 0
@@ -359,6 +361,7 @@ Partial Public Class ExcelFunctionPlugin
         End If
 
         excelApp.DisplayAlerts = False
+        Try
         If workBk Is Nothing Then
             Throw New Exception("File doesn't exist" + fileName)
         Else
@@ -394,10 +397,6 @@ Partial Public Class ExcelFunctionPlugin
                 thdget_clp.Join()
 
 
-                ' Alerts are turned back on only once the sheet was found and the copy thread has
-                ' finished.
-                excelApp.DisplayAlerts = True
-
                 copyState.ColumnOffset = 0
                 copyState.ReferenceWidth = 0
                 copyState.ReferenceHeight = 0
@@ -410,6 +409,9 @@ Partial Public Class ExcelFunctionPlugin
                 sheetIndex = 0
             End If
         End If
+        Finally
+        excelMain.DisplayAlerts = True
+        End Try
 
 
         Return String.Concat(Chr(34), copyState.Descriptor, Chr(34))
@@ -547,6 +549,7 @@ Partial Public Class ExcelFunctionPlugin
         End If
 
         excelApp.DisplayAlerts = False
+        Try
         If workBk Is Nothing Then
             Throw New Exception("File doesn't exist" + fileName)
         Else
@@ -574,14 +577,24 @@ Partial Public Class ExcelFunctionPlugin
                 exportState.Attempts = 0
                 exportState.Copied = False
                 exportState.Done = False
-                Dim thdget_png = New Thread(AddressOf exportState.RenderRange)
+                ' An error on the render thread is thrown again here, so the caller gets it.
+                Dim renderError As Exception = Nothing
+                Dim thdget_png = New Thread(Sub()
+                                                Try
+                                                    exportState.RenderRange()
+                                                Catch ex As Exception
+                                                    renderError = ex
+                                                End Try
+                                            End Sub)
                 thdget_png.SetApartmentState(ApartmentState.STA)
                 thdget_png.Start()
                 thdget_png.Join()
-
-                excelApp.DisplayAlerts = True
+                If renderError IsNot Nothing Then Throw renderError
             End If
         End If
+        Finally
+        excelApp.DisplayAlerts = True
+        End Try
 
         Return String.Concat(Chr(34), pathOUT, Chr(34))
     End Function

@@ -130,8 +130,9 @@ Partial Public Class ExcelFunctionPlugin
             End If
         End If
 
-        ' Alerts are turned back on only after a redraw. The early return leaves them off.
+        ' Alerts are turned back on when the function ends, by either return or an error.
         ExcelObj.DisplayAlerts = False
+        Try
 
         If xlBook Is Nothing Then
             Throw New Exception("File doesn't exist" & fileName)
@@ -273,13 +274,13 @@ Partial Public Class ExcelFunctionPlugin
             Dim heightToAdd As Integer = Convert.ToInt32(1 * (imheight / rows_count))
             Dim newImage As Image = New Bitmap(imwidth + widthToAdd, imheight + heightToAdd)
             Dim im As Image = poller.ClipboardImage
-            Using g As Graphics = Graphics.FromImage(newImage)
+            Using g As Graphics = Graphics.FromImage(newImage), headingFont As New Font("Times New Roman", 11, FontStyle.Bold)
                 g.Clear(Color.White)
                 g.DrawImage(im, New Point(widthToAdd, heightToAdd))
                 Dim sf As StringFormat = New StringFormat
                 sf.LineAlignment = StringAlignment.Center
                 sf.Alignment = StringAlignment.Center
-                g.DrawString("R\C", (New Font("Times New Roman", 11, FontStyle.Bold)), Brushes.Black, New PointF(CSng(widthToAdd / 2), CSng(heightToAdd / 2)), sf)
+                g.DrawString("R\C", headingFont, Brushes.Black, New PointF(CSng(widthToAdd / 2), CSng(heightToAdd / 2)), sf)
                 Dim iter As Double = widthToAdd
                 counter_for_len = 0
                 Dim width_individual As Double = 0
@@ -301,7 +302,7 @@ Partial Public Class ExcelFunctionPlugin
                         repeated_result_string = Chr(65 + remainder_result) & repeated_result_string
                         repeated_result = ((repeated_result - remainder_result) \ 26)
                     End While
-                    g.DrawString("- " & repeated_result_string & " -", (New Font("Times New Roman", 11, FontStyle.Bold)), Brushes.Black, New PointF(CSng(iter + width_individual / 2), CSng(heightToAdd / 2)), sf)
+                    g.DrawString("- " & repeated_result_string & " -", headingFont, Brushes.Black, New PointF(CSng(iter + width_individual / 2), CSng(heightToAdd / 2)), sf)
                     iter += width_individual
                     counter_for_len = counter_for_len + 1
                     repeated_result = 0
@@ -316,7 +317,7 @@ Partial Public Class ExcelFunctionPlugin
                 For Each row As Object In xlSheet.Range(rangeOUT).Rows
                     height_individual = row.Height
                     height_individual = (height_individual / height) * imheight
-                    g.DrawString("- " & rows_index.ToString() & " -", (New Font("Times New Roman", 11, FontStyle.Bold)), Brushes.Black, New PointF(CSng(widthToAdd / 2), CSng(itter + height_individual / 2)), sf)
+                    g.DrawString("- " & rows_index.ToString() & " -", headingFont, Brushes.Black, New PointF(CSng(widthToAdd / 2), CSng(itter + height_individual / 2)), sf)
                     itter += height_individual
                     rows_index += 1
                 Next
@@ -335,7 +336,6 @@ Partial Public Class ExcelFunctionPlugin
                     poller.ClipboardImage.Save(fs, System.Drawing.Imaging.ImageFormat.Png)
                 End Using
             End If
-            ExcelObj.DisplayAlerts = True
 
             newThreadImg = Nothing
             poller.ClipboardImage = Nothing
@@ -362,6 +362,9 @@ Partial Public Class ExcelFunctionPlugin
             ColStartImage = Nothing
             Return """" & pathOUT & """"
         End If
+        Finally
+        excelMain.DisplayAlerts = True
+        End Try
     End Function
 
     ''' <summary>

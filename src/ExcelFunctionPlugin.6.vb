@@ -109,8 +109,8 @@ Partial Public Class ExcelFunctionPlugin
         End If
 
         If close = "yes" Then
-            ' False discards unsaved changes.
-            wb.Close(False)
+            ' Saved only when save is "yes"; otherwise unsaved changes are discarded.
+            wb.Close(save = "yes")
             wb = Nothing
         End If
 

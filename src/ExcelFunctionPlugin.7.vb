@@ -403,16 +403,18 @@ Partial Public Class ExcelFunctionPlugin
         End Sub
 
         ''' <summary>
-        ''' Windows Forms clipboard access requires an STA thread. A call that finds no image only
-        ''' increments Attempts, so any limit on misses must be applied by the caller.
+        ''' Windows Forms clipboard access requires an STA thread. Each poll that finds no image
+        ''' increments Attempts, and polling stops at an image or once Attempts passes 100.
         ''' </summary>
         Friend Sub CaptureClipboardImage()
+            Do
             If Clipboard.ContainsImage() Then
                 CapturedImage = Clipboard.GetImage()
                 ImageCaptured = True
             Else
                 Attempts += 1
             End If
+            Loop Until ImageCaptured OrElse Attempts > 100
         End Sub
     End Class
 
@@ -453,7 +455,7 @@ Partial Public Class ExcelFunctionPlugin
         ''' </summary>
         Friend Sub CopyRangeAsPicture()
             ' Exceptions from Select or CopyPicture are swallowed and the copy is tried again.
-            ' Attempts counts every try, and the method throws once the count reaches 100.
+            ' Attempts counts every try, and the method throws once 100 tries have failed.
             While Not Copied AndAlso Attempts <= 100
                 Attempts += 1
                 Try
@@ -466,7 +468,7 @@ Partial Public Class ExcelFunctionPlugin
                     Copied = True
                 Catch ex As Exception
                 End Try
-                If Attempts = 100 Then
+                If Not Copied AndAlso Attempts = 100 Then
                     Throw New ApplicationException("Unable to copy the selected range")
                 End If
             End While

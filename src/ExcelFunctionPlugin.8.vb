@@ -20,19 +20,21 @@ Partial Public Class ExcelFunctionPlugin
       ' 2 = normal with headers, 3 = high quality with headers
       '
       Friend Sub RenderRange()
-         ' Only Select and CopyPicture errors are caught. Errors from the clipboard read or the
-         ' rendering leave the method.
+         ' Only Select and CopyPicture errors are caught. A failed copy, or a clipboard with no
+         ' metafile, starts the next pass; other errors from the rendering leave the method.
          Do While Not Done AndAlso Attempts <= 100
             Attempts += 1
+            Copied = False
             Try
                Sheet.Range(RangeAddress).Select()
                Sheet.Range(RangeAddress).CopyPicture(Excel.XlPictureAppearance.xlScreen, Excel.XlCopyPictureFormat.xlPicture)
                Copied = True
             Catch ex As Exception
             End Try
-            If Attempts = 100 Then
+            If Not Copied AndAlso Attempts = 100 Then
                Throw New ApplicationException("Unable to copy the selected range")
             End If
+            If Not Copied Then Continue Do
 
             'Read the enhanced metafile from the clipboard
             Dim clipboardImage As Metafile = Nothing
@@ -44,6 +46,10 @@ Partial Public Class ExcelFunctionPlugin
                   clipboardImage = New Metafile(clipboardHandle, True)
                End If
                ClipboardFunctions.CloseClipboard()
+            End If
+            If clipboardImage Is Nothing Then
+               If Attempts = 100 Then Throw New ApplicationException("Unable to obtain the image")
+               Continue Do
             End If
 
             Dim imageSize As Size = clipboardImage.Size
@@ -100,14 +106,14 @@ Partial Public Class ExcelFunctionPlugin
                            Dim headerHeight As Integer = Convert.ToInt32(1 * (imageHeight / BaseRowHeight))
                            Dim framedImage As Image = New Bitmap(imageWidth + headerWidth, imageHeight + headerHeight)
                            Dim sourceImage As Image = CapturedImage
-                           Using framedGraphics As Graphics = Graphics.FromImage(framedImage)
+                           Using framedGraphics As Graphics = Graphics.FromImage(framedImage), headingFont As New Font("Times New Roman", Dpi * scale)
                               framedGraphics.Clear(Color.White)
                               framedGraphics.DrawImage(sourceImage, New Point(headerWidth, headerHeight))
                               Dim centerFormat As New StringFormat()
                               centerFormat.LineAlignment = StringAlignment.Center
                               centerFormat.Alignment = StringAlignment.Center
                               ' The em size is Dpi × 3 points.
-                              framedGraphics.DrawString("R\C", New Font("Times New Roman", Dpi * scale), Brushes.Black, New PointF(CSng(headerWidth / 2), CSng(headerHeight / 2)), centerFormat)
+                              framedGraphics.DrawString("R\C", headingFont, Brushes.Black, New PointF(CSng(headerWidth / 2), CSng(headerHeight / 2)), centerFormat)
 
                               'Column headers
                               Dim columnX As Double = headerWidth
@@ -130,7 +136,7 @@ Partial Public Class ExcelFunctionPlugin
                                     columnName = Chr(65 + remainder) & columnName
                                     columnNumber = (columnNumber - remainder) \ 26
                                  End While
-                                 framedGraphics.DrawString("- " & columnName & " -", New Font("Times New Roman", Dpi * scale), Brushes.Black, New PointF(CSng(columnX + columnWidth / 2), CSng(headerHeight / 2)), centerFormat)
+                                 framedGraphics.DrawString("- " & columnName & " -", headingFont, Brushes.Black, New PointF(CSng(columnX + columnWidth / 2), CSng(headerHeight / 2)), centerFormat)
                                  columnX += columnWidth
                                  ColumnIndex += 1
                                  columnNumber = 0
@@ -148,7 +154,7 @@ Partial Public Class ExcelFunctionPlugin
                               For Each row As Object In Sheet.Range(RangeAddress).Rows
                                  rowHeight = CDbl(row.Height)
                                  rowHeight = rowHeight / rangeHeight * imageHeight
-                                 framedGraphics.DrawString("- " & rowNumber.ToString() & " -", New Font("Times New Roman", Dpi * scale), Brushes.Black, New PointF(CSng(headerWidth / 2), CSng(rowY + rowHeight / 2)), centerFormat)
+                                 framedGraphics.DrawString("- " & rowNumber.ToString() & " -", headingFont, Brushes.Black, New PointF(CSng(headerWidth / 2), CSng(rowY + rowHeight / 2)), centerFormat)
                                  rowY += rowHeight
                                  rowNumber += 1
                               Next
@@ -194,15 +200,18 @@ Partial Public Class ExcelFunctionPlugin
 
       ''' <summary>
       ''' Windows Forms Clipboard calls need an STA thread. WaitTicks counts only polls that
-      ''' found no image, and ImageFound is never reset here.
+      ''' found no image, and polling stops at an image or once WaitTicks passes 100.
+      ''' ImageFound is never reset here.
       ''' </summary>
       Friend Sub PollClipboardImage()
+         Do
          If Clipboard.ContainsImage() Then
             ClipboardImage = Clipboard.GetImage()
             ImageFound = True
          Else
             WaitTicks += 1
          End If
+         Loop Until ImageFound OrElse WaitTicks > 100
       End Sub
 
    End Class

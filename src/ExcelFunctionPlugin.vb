@@ -312,7 +312,6 @@ Partial Public Class ExcelFunctionPlugin : Implements IPluginHandleEvaluation, I
             oSheet = oBook.Worksheets(sheetIndex)
         End If
         If oSheet Is Nothing Then Throw New Exception(String.Concat("File doesn't exist", fileName))
-        oSheet.Range(cellIN)
         ' The start cell is resized to the array's shape, so A1 with a 3x2 array becomes A1:B3,
         ' and all formulas are assigned in one call.
         oSheet.Range(cellIN).Resize(finalArray.GetLength(0), finalArray.GetLength(1)).Formula = finalArray

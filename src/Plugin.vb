@@ -56,10 +56,10 @@ Public Class Plugin
             Array.ForEach(If(f Is Nothing, New Integer() {}, CType(f.GetValue(Nothing), Integer())), Sub(ByVal arg As Integer) _functions.Add(CType(Activator.CreateInstance(item, arg), IFunction)))
          Next
          ' The log always shows the "ENG" term info, whatever the session language.
-         _functions.ConvertAll(Function(f) f.GetTermInfo("ENG")).ConvertAll(Function(x) New With {.Text = x.Text, .ArgsCount = x.ArgsCount, .Description = x.Description}).ForEach(Sub(item) LogInfo($"[Plugin.Initialize()] {item.Text}({item.ArgsCount}) - {item.Description}"))
+         _functions.ConvertAll(Function(f) f.GetTermInfo("ENG")).ConvertAll(Function(x) New With {.Text = x.Text, .ArgsCount = x.ArgsCount, .Description = x.Description}).ForEach(Sub(item) LogInfo("[Plugin.Initialize()] {0}({1}) - {2}", item.Text, item.ArgsCount, item.Description))
       Catch ex As Exception
          ' Any failure stops discovery, but functions added before it stay registered.
-         LogError($"[Plugin.Initialize()] {ex.Message}")
+         LogError("[Plugin.Initialize()] {0}", ex.Message)
       End Try
       LogInfo($"[Plugin.Initialize()] Successfully. {_functions.Count} function(s) loaded.")
    End Sub

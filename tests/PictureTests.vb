@@ -15,9 +15,11 @@ Public Class PictureTests
    End Sub
 
    <Fact>
-   Public Sub ExcelEmf_CopiesTheRange()
+   Public Sub ExcelEmf_CopiesTheRange_MissingSheetRestoresAlerts()
       MakeSheet()
       Assert.Equal("""clipboard_EMF|Option#0""", Evaluate("excel_EMF(""pic.xlsx"";1;""B2:D5"";0)"))
+      Assert.StartsWith("File doesn't exist", Assert.ThrowsAny(Of Exception)(Function() Evaluate("excel_EMF(""pic.xlsx"";""Other"";""B2:D5"";0)")).Message)
+      Assert.True(GlobalVariables.excelMain.DisplayAlerts)
    End Sub
 
    <Fact>
@@ -32,18 +34,25 @@ Public Class PictureTests
    <Theory>
    <InlineData("excel_PNGv0")>
    <InlineData("excel_PNGv2")>
-   Public Sub ExcelPng_RelativePathNeedsASavedWorksheet_MissingWorkbook(ByVal name As String)
+   Public Sub ExcelPng_RelativePathNeedsASavedWorksheet_MissingWorkbookOrSheet(ByVal name As String)
       MakeSheet()
       Assert.StartsWith("File doesn't exist", Assert.ThrowsAny(Of Exception)(Function() Evaluate(name & "(""none.xlsx"";1;""A1:B3"";""out.png"")")).Message)
+      Assert.StartsWith("File doesn't exist", Assert.ThrowsAny(Of Exception)(Function() Evaluate(name & "(""pic.xlsx"";""Other"";""A1:B3"";""out.png"")")).Message)
+      Assert.True(GlobalVariables.excelMain.DisplayAlerts)
       Store.FileName = ""
       Assert.Equal("Specify the path to PNG - save SMath workbook? out.png", Assert.ThrowsAny(Of Exception)(Function() Evaluate(name & "(""pic.xlsx"";1;""A1:B3"";""out.png"")")).Message)
    End Sub
 
    <Fact>
-   Public Sub ExcelPngRender_MissingWorkbookOrSheet_BadOption()
+   Public Sub ExcelPngRender_MissingWorkbookOrSheet_RenderFailure_BadOption()
       MakeSheet()
       Assert.StartsWith("File doesn't exist", Assert.ThrowsAny(Of Exception)(Function() Evaluate("excel_PNG(""none.xlsx"";1;""A1:C4"";""out.png"";2)")).Message)
       Assert.StartsWith("File doesn't exist", Assert.ThrowsAny(Of Exception)(Function() Evaluate("excel_PNG(""pic.xlsx"";""Other"";""A1:C4"";""out.png"";2)")).Message)
+      Assert.True(GlobalVariables.excelMain.DisplayAlerts)
+      ' Here the clipboard gives no metafile (no user32.dll): the render thread's error reaches
+      ' the caller instead of ending the process.
+      Assert.ThrowsAny(Of Exception)(Function() Evaluate("excel_PNG(""pic.xlsx"";1;""A1:C4"";""out.png"";2)"))
+      Assert.True(GlobalVariables.excelMain.DisplayAlerts)
       GlobalVariables.excelMain = Nothing
       GlobalVariables.wb_list = ""
       Assert.Throws(Of FormatException)(Function() Evaluate("excel_PNG(""pic.xlsx"";1;""A1:C4"";""out.png"";1.5)"))

@@ -111,9 +111,11 @@ Public Class Worksheet
    ''' <summary>
    ''' Cell1 is an address such as "A1" or "A1:B2"; a Cell2 address makes Cell1:Cell2.
    ''' </summary>
-   Public Function Range(ByVal Cell1 As Object, Optional ByVal Cell2 As Object = Nothing) As Range
-      Return New Range(_sheet.Range(CStr(Cell1) & If(TypeOf Cell2 Is String, ":" & CStr(Cell2), "")))
-   End Function
+   Public ReadOnly Property Range(ByVal Cell1 As Object, Optional ByVal Cell2 As Object = Nothing) As Range
+      Get
+         Return New Range(_sheet.Range(CStr(Cell1) & If(TypeOf Cell2 Is String, ":" & CStr(Cell2), "")))
+      End Get
+   End Property
 
    Public Sub Activate()
    End Sub
