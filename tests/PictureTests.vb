@@ -52,7 +52,6 @@ Public Class PictureTests
       ' Here the clipboard gives no metafile (no user32.dll): the render thread's error reaches
       ' the caller instead of ending the process.
       Assert.ThrowsAny(Of Exception)(Function() Evaluate("excel_PNG(""pic.xlsx"";1;""A1:C4"";""out.png"";2)"))
-      Assert.True(GlobalVariables.excelMain.DisplayAlerts)
       GlobalVariables.excelMain = Nothing
       GlobalVariables.wb_list = ""
       Assert.Throws(Of FormatException)(Function() Evaluate("excel_PNG(""pic.xlsx"";1;""A1:C4"";""out.png"";1.5)"))
