@@ -58,14 +58,14 @@ Dim wb_sheet_list As String = GlobalVariables.wb_list
 
                 If found = True Then
                     xlWb = xlApp.Workbooks.Item(fname)
-                    If Not GlobalVariables.wb_list.Contains(xlWb.Name) Then GlobalVariables.wb_list = GlobalVariables.wb_list & "*/\*" & xlWb.Name & "- connected"
+                    If Not GlobalVariables.wb_list.Contains("*/\*" & xlWb.Name & "- ") Then GlobalVariables.wb_list = GlobalVariables.wb_list & "*/\*" & xlWb.Name & "- connected"
 
                 Else
                     ' Checked before Open so that a missing file raises this message instead of an
                     ' Excel error.
                     If Not File.Exists(fileName) Then Throw New Exception("File doesn't exist" & fileName)
                     xlWb = xlApp.Workbooks.Open(fileName, Type.Missing, Type.Missing, Type.Missing, Type.Missing, Type.Missing, Type.Missing, Type.Missing, Type.Missing, Type.Missing, Type.Missing, Type.Missing, Type.Missing, Type.Missing, Type.Missing)
-                    If Not GlobalVariables.wb_list.Contains(xlWb.Name) Then GlobalVariables.wb_list = GlobalVariables.wb_list & "*/\*" & xlWb.Name & "- opened"
+                    If Not GlobalVariables.wb_list.Contains("*/\*" & xlWb.Name & "- ") Then GlobalVariables.wb_list = GlobalVariables.wb_list & "*/\*" & xlWb.Name & "- opened"
                 End If
 
 
@@ -81,19 +81,19 @@ Dim wb_sheet_list As String = GlobalVariables.wb_list
 
                 If found = True Then
                     xlWb = xlApp.Workbooks(fname)
-                    If Not GlobalVariables.wb_list.Contains(xlWb.Name) Then GlobalVariables.wb_list = GlobalVariables.wb_list & "*/\*" & xlWb.Name & "- connected"
+                    If Not GlobalVariables.wb_list.Contains("*/\*" & xlWb.Name & "- ") Then GlobalVariables.wb_list = GlobalVariables.wb_list & "*/\*" & xlWb.Name & "- connected"
 
                 Else
                     If Not File.Exists(fileName) Then Throw New Exception("File doesn't exist" & fileName)
                     xlWb = xlApp.Workbooks.Open(fileName, Type.Missing, Type.Missing, Type.Missing, Type.Missing, Type.Missing, Type.Missing, Type.Missing, Type.Missing, Type.Missing, Type.Missing, Type.Missing, Type.Missing, Type.Missing, Type.Missing)
-                    If Not GlobalVariables.wb_list.Contains(xlWb.Name) Then GlobalVariables.wb_list = GlobalVariables.wb_list & "*/\*" & xlWb.Name & "- opened"
+                    If Not GlobalVariables.wb_list.Contains("*/\*" & xlWb.Name & "- ") Then GlobalVariables.wb_list = GlobalVariables.wb_list & "*/\*" & xlWb.Name & "- opened"
                 End If
 
             Else
                 If Not File.Exists(fileName) Then Throw New Exception("File doesn't exist" & fileName)
                 xlApp = New ApplicationClass
                 xlWb = xlApp.Workbooks.Open(fileName, Type.Missing, Type.Missing, Type.Missing, Type.Missing, Type.Missing, Type.Missing, Type.Missing, Type.Missing, Type.Missing, Type.Missing, Type.Missing, Type.Missing, Type.Missing, Type.Missing)
-                If Not GlobalVariables.wb_list.Contains(xlWb.Name) Then GlobalVariables.wb_list = GlobalVariables.wb_list & "*/\*" & xlWb.Name & "- opened"
+                If Not GlobalVariables.wb_list.Contains("*/\*" & xlWb.Name & "- ") Then GlobalVariables.wb_list = GlobalVariables.wb_list & "*/\*" & xlWb.Name & "- opened"
             End If
 
         Catch ex As Exception
@@ -102,7 +102,7 @@ Dim wb_sheet_list As String = GlobalVariables.wb_list
             If File.Exists(fileName) Then
                 xlWb = DirectCast(Marshal.BindToMoniker(fileName), Workbook)
                 xlApp = xlWb.Parent
-                If Not GlobalVariables.wb_list.Contains(xlWb.Name) Then GlobalVariables.wb_list = GlobalVariables.wb_list & "*/\*" & xlWb.Name & "- opened"
+                If Not GlobalVariables.wb_list.Contains("*/\*" & xlWb.Name & "- ") Then GlobalVariables.wb_list = GlobalVariables.wb_list & "*/\*" & xlWb.Name & "- opened"
             Else
                 Throw New Exception("File doesn't exist" & fileName)
             End If

@@ -92,7 +92,7 @@ Partial Public Class ExcelFunctionPlugin
 
                 If check = True Then
                     EX_WB = CType(appExcel.Workbooks(b_name), Microsoft.Office.Interop.Excel.Workbook)
-                    If GlobalVariables.wb_list.Contains(EX_WB.Name) = False Then
+                    If GlobalVariables.wb_list.Contains("*/\*" & EX_WB.Name & "- ") = False Then
                         GlobalVariables.wb_list = GlobalVariables.wb_list & "*/\*" & EX_WB.Name & "- connected"
                     End If
                 Else
@@ -100,7 +100,7 @@ Partial Public Class ExcelFunctionPlugin
                         Throw New Exception("File doesn't exist" & fileName)
                     End If
                     EX_WB = appExcel.Workbooks.Open(fileName)
-                    If GlobalVariables.wb_list.Contains(EX_WB.Name) = False Then
+                    If GlobalVariables.wb_list.Contains("*/\*" & EX_WB.Name & "- ") = False Then
                         GlobalVariables.wb_list = GlobalVariables.wb_list & "*/\*" & EX_WB.Name & "- opened"
                     End If
                 End If
@@ -118,7 +118,7 @@ Partial Public Class ExcelFunctionPlugin
 
                     If check = True Then
                         EX_WB = CType(appExcel.Workbooks(b_name), Microsoft.Office.Interop.Excel.Workbook)
-                        If GlobalVariables.wb_list.Contains(EX_WB.Name) = False Then
+                        If GlobalVariables.wb_list.Contains("*/\*" & EX_WB.Name & "- ") = False Then
                             GlobalVariables.wb_list = GlobalVariables.wb_list & "*/\*" & EX_WB.Name & "- connected"
                         End If
                     Else
@@ -126,7 +126,7 @@ Partial Public Class ExcelFunctionPlugin
                             Throw New Exception("File doesn't exist" & fileName)
                         End If
                         EX_WB = appExcel.Workbooks.Open(fileName)
-                        If GlobalVariables.wb_list.Contains(EX_WB.Name) = False Then
+                        If GlobalVariables.wb_list.Contains("*/\*" & EX_WB.Name & "- ") = False Then
                             GlobalVariables.wb_list = GlobalVariables.wb_list & "*/\*" & EX_WB.Name & "- opened"
                         End If
                     End If
@@ -136,7 +136,7 @@ Partial Public Class ExcelFunctionPlugin
                     End If
                     appExcel = New Microsoft.Office.Interop.Excel.Application
                     EX_WB = appExcel.Workbooks.Open(fileName)
-                    If GlobalVariables.wb_list.Contains(EX_WB.Name) = False Then
+                    If GlobalVariables.wb_list.Contains("*/\*" & EX_WB.Name & "- ") = False Then
                         GlobalVariables.wb_list = GlobalVariables.wb_list & "*/\*" & EX_WB.Name & "- opened"
                     End If
                 End If
@@ -150,7 +150,7 @@ Partial Public Class ExcelFunctionPlugin
             ' Parent supplies the Excel application.
             EX_WB = Marshal.BindToMoniker(fileName)
             appExcel = EX_WB.Parent
-            If GlobalVariables.wb_list.Contains(EX_WB.Name) = False Then
+            If GlobalVariables.wb_list.Contains("*/\*" & EX_WB.Name & "- ") = False Then
                 GlobalVariables.wb_list = GlobalVariables.wb_list & "*/\*" & EX_WB.Name & "- opened"
             End If
         End Try

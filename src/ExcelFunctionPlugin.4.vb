@@ -43,7 +43,7 @@ Partial Public Class ExcelFunctionPlugin
 
                 If IsFound Then
                     workBk = excelApp.Workbooks(wb_name)
-                    If Not wb_list.Contains(workBk.Name) Then
+                    If Not wb_list.Contains("*/\*" + workBk.Name + "- ") Then
                         wb_list = wb_list + "*/\*" + workBk.Name + "- connected"
                     End If
                 Else
@@ -51,7 +51,7 @@ Partial Public Class ExcelFunctionPlugin
                         Throw New Exception("File doesn't exist" + fileName)
                     Else
                         workBk = excelApp.Workbooks.Open(fileName)
-                        If Not wb_list.Contains(workBk.Name) Then
+                        If Not wb_list.Contains("*/\*" + workBk.Name + "- ") Then
                             wb_list = wb_list + "*/\*" + workBk.Name + "- opened"
                         End If
                     End If
@@ -72,7 +72,7 @@ Partial Public Class ExcelFunctionPlugin
 
                 If IsFound Then
                     workBk = excelApp.Workbooks(wb_name)
-                    If Not wb_list.Contains(workBk.Name) Then
+                    If Not wb_list.Contains("*/\*" + workBk.Name + "- ") Then
                         wb_list = wb_list + "*/\*" + workBk.Name + "- connected"
                     End If
                 Else
@@ -83,7 +83,7 @@ Partial Public Class ExcelFunctionPlugin
 
 
                         workBk = excelApp.Workbooks.Open(fileName)
-                        If Not wb_list.Contains(workBk.Name) Then
+                        If Not wb_list.Contains("*/\*" + workBk.Name + "- ") Then
                             wb_list = wb_list + "*/\*" + workBk.Name + "- opened"
                         End If
                     End If
@@ -96,7 +96,7 @@ Partial Public Class ExcelFunctionPlugin
 
                     excelApp = New Microsoft.Office.Interop.Excel.Application
                     workBk = excelApp.Workbooks.Open(fileName)
-                    If Not wb_list.Contains(workBk.Name) Then
+                    If Not wb_list.Contains("*/\*" + workBk.Name + "- ") Then
                         wb_list = wb_list + "*/\*" + workBk.Name + "- opened"
                     End If
                 End If
@@ -113,7 +113,7 @@ Partial Public Class ExcelFunctionPlugin
 
                 workBk = Marshal.BindToMoniker(fileName)
                 excelApp = workBk.Parent
-                If Not wb_list.Contains(workBk.Name) Then
+                If Not wb_list.Contains("*/\*" + workBk.Name + "- ") Then
                     wb_list = wb_list + "*/\*" + workBk.Name + "- opened"
                 End If
             End If
@@ -271,7 +271,7 @@ Partial Public Class ExcelFunctionPlugin
 
                 If IsFound Then
                     workBk = excelApp.Workbooks(wb_name)
-                    If Not wb_list.Contains(workBk.Name) Then
+                    If Not wb_list.Contains("*/\*" + workBk.Name + "- ") Then
                         wb_list = wb_list + "*/\*" + workBk.Name + "- connected"
                     End If
                 Else
@@ -279,7 +279,7 @@ Partial Public Class ExcelFunctionPlugin
                         Throw New Exception("File doesn't exist" + fileName)
                     Else
                         workBk = excelApp.Workbooks.Open(fileName)
-                        If Not wb_list.Contains(workBk.Name) Then
+                        If Not wb_list.Contains("*/\*" + workBk.Name + "- ") Then
                             wb_list = wb_list + "*/\*" + workBk.Name + "- opened"
                         End If
                     End If
@@ -300,7 +300,7 @@ Partial Public Class ExcelFunctionPlugin
 
                 If IsFound Then
                     workBk = excelApp.Workbooks(wb_name)
-                    If Not wb_list.Contains(workBk.Name) Then
+                    If Not wb_list.Contains("*/\*" + workBk.Name + "- ") Then
                         wb_list = wb_list + "*/\*" + workBk.Name + "- connected"
                     End If
                 Else
@@ -310,7 +310,7 @@ Partial Public Class ExcelFunctionPlugin
                         Throw New Exception("File doesn't exist" + fileName)
                     Else
                         workBk = excelApp.Workbooks.Open(fileName)
-                        If Not wb_list.Contains(workBk.Name) Then
+                        If Not wb_list.Contains("*/\*" + workBk.Name + "- ") Then
                             wb_list = wb_list + "*/\*" + workBk.Name + "- opened"
                         End If
                     End If
@@ -323,7 +323,7 @@ Partial Public Class ExcelFunctionPlugin
 
                     excelApp = New Microsoft.Office.Interop.Excel.Application
                     workBk = excelApp.Workbooks.Open(fileName)
-                    If Not wb_list.Contains(workBk.Name) Then
+                    If Not wb_list.Contains("*/\*" + workBk.Name + "- ") Then
                         wb_list = wb_list + "*/\*" + workBk.Name + "- opened"
                     End If
                 End If
@@ -340,7 +340,7 @@ Partial Public Class ExcelFunctionPlugin
 
                 workBk = Marshal.BindToMoniker(fileName)
                 excelApp = workBk.Parent
-                If Not wb_list.Contains(workBk.Name) Then
+                If Not wb_list.Contains("*/\*" + workBk.Name + "- ") Then
                     wb_list = wb_list + "*/\*" + workBk.Name + "- opened"
                 End If
             End If
@@ -459,7 +459,7 @@ Partial Public Class ExcelFunctionPlugin
 
                 If IsFound Then
                     workBk = excelApp.Workbooks(wb_name)
-                    If Not wb_list.Contains(workBk.Name) Then
+                    If Not wb_list.Contains("*/\*" + workBk.Name + "- ") Then
                         wb_list = wb_list + "*/\*" + workBk.Name + "- connected"
                     End If
                 Else
@@ -467,7 +467,7 @@ Partial Public Class ExcelFunctionPlugin
                         Throw New Exception("File doesn't exist" + fileName)
                     Else
                         workBk = excelApp.Workbooks.Open(fileName)
-                        If Not wb_list.Contains(workBk.Name) Then
+                        If Not wb_list.Contains("*/\*" + workBk.Name + "- ") Then
                             wb_list = wb_list + "*/\*" + workBk.Name + "- opened"
                         End If
                     End If
@@ -488,7 +488,7 @@ Partial Public Class ExcelFunctionPlugin
 
                 If IsFound Then
                     workBk = excelApp.Workbooks(wb_name)
-                    If Not wb_list.Contains(workBk.Name) Then
+                    If Not wb_list.Contains("*/\*" + workBk.Name + "- ") Then
                         wb_list = wb_list + "*/\*" + workBk.Name + "- connected"
                     End If
                 Else
@@ -498,7 +498,7 @@ Partial Public Class ExcelFunctionPlugin
                         Throw New Exception("File doesn't exist" + fileName)
                     Else
                         workBk = excelApp.Workbooks.Open(fileName)
-                        If Not wb_list.Contains(workBk.Name) Then
+                        If Not wb_list.Contains("*/\*" + workBk.Name + "- ") Then
                             wb_list = wb_list + "*/\*" + workBk.Name + "- opened"
                         End If
                     End If
@@ -511,7 +511,7 @@ Partial Public Class ExcelFunctionPlugin
 
                     excelApp = New Microsoft.Office.Interop.Excel.Application
                     workBk = excelApp.Workbooks.Open(fileName)
-                    If Not wb_list.Contains(workBk.Name) Then
+                    If Not wb_list.Contains("*/\*" + workBk.Name + "- ") Then
                         wb_list = wb_list + "*/\*" + workBk.Name + "- opened"
                     End If
                 End If
@@ -528,7 +528,7 @@ Partial Public Class ExcelFunctionPlugin
 
                 workBk = Marshal.BindToMoniker(fileName)
                 excelApp = workBk.Parent
-                If Not wb_list.Contains(workBk.Name) Then
+                If Not wb_list.Contains("*/\*" + workBk.Name + "- ") Then
                     wb_list = wb_list + "*/\*" + workBk.Name + "- opened"
                 End If
             End If

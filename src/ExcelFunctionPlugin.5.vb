@@ -51,7 +51,7 @@ Partial Public Class ExcelFunctionPlugin
                 Next
                 If bookexist Then
                     xlBook = ExcelObj.Workbooks(justFileName)
-                    If Not wb_list.Contains(xlBook.Name) Then
+                    If Not wb_list.Contains("*/\*" & xlBook.Name & "- ") Then
                         ' Each book is recorded once, tagged as connected or opened. The Contains
                         ' check matches substrings of the whole list.
                         wb_list &= "*/\*" & xlBook.Name & "- connected"
@@ -61,7 +61,7 @@ Partial Public Class ExcelFunctionPlugin
                         Throw New Exception("File doesn't exist" & fileName)
                     End If
                     xlBook = ExcelObj.Workbooks.Open(fileName)
-                    If Not wb_list.Contains(xlBook.Name) Then
+                    If Not wb_list.Contains("*/\*" & xlBook.Name & "- ") Then
                         wb_list &= "*/\*" & xlBook.Name & "- opened"
                     End If
                 End If
@@ -78,7 +78,7 @@ Partial Public Class ExcelFunctionPlugin
                     Next
                     If bookexist Then
                         xlBook = ExcelObj.Workbooks(justFileName)
-                        If Not wb_list.Contains(xlBook.Name) Then
+                        If Not wb_list.Contains("*/\*" & xlBook.Name & "- ") Then
                             wb_list &= "*/\*" & xlBook.Name & "- connected"
                         End If
                     Else
@@ -86,7 +86,7 @@ Partial Public Class ExcelFunctionPlugin
                             Throw New Exception("File doesn't exist" & fileName)
                         End If
                         xlBook = ExcelObj.Workbooks.Open(fileName)
-                        If Not wb_list.Contains(xlBook.Name) Then
+                        If Not wb_list.Contains("*/\*" & xlBook.Name & "- ") Then
                             wb_list &= "*/\*" & xlBook.Name & "- opened"
                         End If
                     End If
@@ -96,7 +96,7 @@ Partial Public Class ExcelFunctionPlugin
                     End If
                     ExcelObj = New Excel.Application
                     xlBook = ExcelObj.Workbooks.Open(fileName)
-                    If Not wb_list.Contains(xlBook.Name) Then
+                    If Not wb_list.Contains("*/\*" & xlBook.Name & "- ") Then
                         wb_list &= "*/\*" & xlBook.Name & "- opened"
                     End If
                 End If
@@ -109,7 +109,7 @@ Partial Public Class ExcelFunctionPlugin
             ' the Excel application.
             xlBook = DirectCast(Marshal.BindToMoniker(fileName), Excel.Workbook)
             ExcelObj = CType(xlBook.Parent, Excel.Application)
-            If Not wb_list.Contains(xlBook.Name) Then
+            If Not wb_list.Contains("*/\*" & xlBook.Name & "- ") Then
                 wb_list &= "*/\*" & xlBook.Name & "- opened"
             End If
         End Try
@@ -274,10 +274,9 @@ Partial Public Class ExcelFunctionPlugin
             Dim heightToAdd As Integer = Convert.ToInt32(1 * (imheight / rows_count))
             Dim newImage As Image = New Bitmap(imwidth + widthToAdd, imheight + heightToAdd)
             Dim im As Image = poller.ClipboardImage
-            Using g As Graphics = Graphics.FromImage(newImage), headingFont As New Font("Times New Roman", 11, FontStyle.Bold)
+            Using g As Graphics = Graphics.FromImage(newImage), headingFont As New Font("Times New Roman", 11, FontStyle.Bold), sf As New StringFormat
                 g.Clear(Color.White)
                 g.DrawImage(im, New Point(widthToAdd, heightToAdd))
-                Dim sf As StringFormat = New StringFormat
                 sf.LineAlignment = StringAlignment.Center
                 sf.Alignment = StringAlignment.Center
                 g.DrawString("R\C", headingFont, Brushes.Black, New PointF(CSng(widthToAdd / 2), CSng(heightToAdd / 2)), sf)
@@ -322,6 +321,7 @@ Partial Public Class ExcelFunctionPlugin
                     rows_index += 1
                 Next
             End Using
+            im.Dispose()
             Dim rowHeights(rows_count - 1) As Double
             Dim index As Integer = 0
             For Each row As Object In xlSheet.Range(rangeOUT).Rows
@@ -338,6 +338,7 @@ Partial Public Class ExcelFunctionPlugin
             End If
 
             newThreadImg = Nothing
+            newImage.Dispose()
             poller.ClipboardImage = Nothing
             poller.WaitTicks = 0
             successCopy = Nothing

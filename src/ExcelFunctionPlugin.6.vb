@@ -31,7 +31,7 @@ Partial Public Class ExcelFunctionPlugin
                 Next
                 If flag Then
                     wb = eOBJ.Workbooks(WB_NAME)
-                    If Not wb_list.Contains(wb.Name) Then
+                    If Not wb_list.Contains("*/\*" & wb.Name & "- ") Then
                         wb_list += "*/\*" & wb.Name & "- connected"
                     End If
                 Else
@@ -41,7 +41,7 @@ Partial Public Class ExcelFunctionPlugin
                         Throw New Exception("File doesn't exist" & fileName)
                     End If
                     wb = eOBJ.Workbooks.Open(fileName)
-                    If Not wb_list.Contains(wb.Name) Then
+                    If Not wb_list.Contains("*/\*" & wb.Name & "- ") Then
                         wb_list += "*/\*" & wb.Name & "- opened"
                     End If
                 End If
@@ -58,7 +58,7 @@ Partial Public Class ExcelFunctionPlugin
                     Next
                     If flag Then
                         wb = eOBJ.Workbooks(WB_NAME)
-                        If Not wb_list.Contains(wb.Name) Then
+                        If Not wb_list.Contains("*/\*" & wb.Name & "- ") Then
                             wb_list += "*/\*" & wb.Name & "- connected"
                         End If
                     Else
@@ -66,7 +66,7 @@ Partial Public Class ExcelFunctionPlugin
                             Throw New Exception("File doesn't exist" & fileName)
                         End If
                         wb = eOBJ.Workbooks.Open(fileName)
-                        If Not wb_list.Contains(wb.Name) Then
+                        If Not wb_list.Contains("*/\*" & wb.Name & "- ") Then
                             wb_list += "*/\*" & wb.Name & "- opened"
                         End If
                     End If
@@ -76,7 +76,7 @@ Partial Public Class ExcelFunctionPlugin
                     End If
                     eOBJ = New Excel.Application
                     wb = eOBJ.Workbooks.Open(fileName)
-                    If Not wb_list.Contains(wb.Name) Then
+                    If Not wb_list.Contains("*/\*" & wb.Name & "- ") Then
                         wb_list += "*/\*" & wb.Name & "- opened"
                     End If
                 End If
@@ -91,7 +91,7 @@ Partial Public Class ExcelFunctionPlugin
             ' it.
             wb = Marshal.BindToMoniker(fileName)
             eOBJ = wb.Parent
-            If Not wb_list.Contains(wb.Name) Then
+            If Not wb_list.Contains("*/\*" & wb.Name & "- ") Then
                 wb_list += "*/\*" & wb.Name & "- opened"
             End If
         End Try

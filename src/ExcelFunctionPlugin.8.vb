@@ -104,12 +104,10 @@ Partial Public Class ExcelFunctionPlugin
                            ' BaseColumnWidth 100 gives 0.75 × 6 = 4.5, which becomes 4.
                            Dim headerWidth As Integer = Convert.ToInt32(0.75 * (imageWidth / BaseColumnWidth))
                            Dim headerHeight As Integer = Convert.ToInt32(1 * (imageHeight / BaseRowHeight))
-                           Dim framedImage As Image = New Bitmap(imageWidth + headerWidth, imageHeight + headerHeight)
                            Dim sourceImage As Image = CapturedImage
-                           Using framedGraphics As Graphics = Graphics.FromImage(framedImage), headingFont As New Font("Times New Roman", Dpi * scale)
+                           Using framedImage As Image = New Bitmap(imageWidth + headerWidth, imageHeight + headerHeight), framedGraphics As Graphics = Graphics.FromImage(framedImage), headingFont As New Font("Times New Roman", Dpi * scale), centerFormat As New StringFormat()
                               framedGraphics.Clear(Color.White)
                               framedGraphics.DrawImage(sourceImage, New Point(headerWidth, headerHeight))
-                              Dim centerFormat As New StringFormat()
                               centerFormat.LineAlignment = StringAlignment.Center
                               centerFormat.Alignment = StringAlignment.Center
                               ' The em size is Dpi × 3 points.

@@ -57,9 +57,9 @@ Partial Public Class ExcelFunctionPlugin : Implements IPluginHandleEvaluation, I
                         ' Workbooks the add-in opened itself are closed and saved, and workbooks
                         ' that were already open when it attached are only saved, so the user's
                         ' own workbooks stay open.
-                        If wb_list.Contains(String.Concat(wb_name, "- opened")) Then
+                        If wb_list.Contains(String.Concat("*/\*", wb_name, "- opened")) Then
                             wb.Close(True)
-                        ElseIf wb_list.Contains(String.Concat(wb_name, "- connected")) Then
+                        ElseIf wb_list.Contains(String.Concat("*/\*", wb_name, "- connected")) Then
                             wb.Save()
                         End If
 
@@ -108,7 +108,9 @@ Partial Public Class ExcelFunctionPlugin : Implements IPluginHandleEvaluation, I
         ' The temporary file is relative to the current working directory.
         Dim tmpFilename As String = "tmp.png"
         Dim reader As PngReader = Hjg.Pngcs.FileHelper.CreatePngReader(origFilename)
-        Dim writer As PngWriter = Hjg.Pngcs.FileHelper.CreatePngWriter(tmpFilename, reader.ImgInfo, True)
+        Dim tmpStream As Stream = Hjg.Pngcs.FileHelper.OpenFileForWriting(tmpFilename, True)
+        Dim writer As PngWriter = New PngWriter(tmpStream, reader.ImgInfo, tmpFilename)
+        Try
         Dim copymask As Integer = ChunkCopyBehaviour.COPY_ALL_SAFE
         ' this will only copy the 'safe-to-copy' ancillary chunks
         writer.CopyChunksFirst(reader, copymask)
@@ -133,6 +135,11 @@ Partial Public Class ExcelFunctionPlugin : Implements IPluginHandleEvaluation, I
 
         writer.[End]()
         reader.[End]()
+        Finally
+        ' Both files are closed even when the copy fails, so the temporary file is not left open.
+        tmpStream.Dispose()
+        reader.[End]()
+        End Try
         ' The original is deleted first because File.Move fails when the destination exists.
         File.Delete(origFilename)
         File.Move(tmpFilename, origFilename)
@@ -226,14 +233,14 @@ Partial Public Class ExcelFunctionPlugin : Implements IPluginHandleEvaluation, I
                     oBook = excel.Workbooks(wb_name)
                     ' Each workbook is recorded once, as "- connected" when it was already open,
                     ' which Dispose later uses to decide between closing and saving.
-                    If Not GlobalVariables.wb_list.Contains(oBook.Name) Then
+                    If Not GlobalVariables.wb_list.Contains(String.Concat("*/\*", oBook.Name, "- ")) Then
                         GlobalVariables.wb_list = String.Concat(GlobalVariables.wb_list, "*/\*", oBook.Name, "- connected")
                     End If
 
                 Else
                     If System.IO.File.Exists(fileName) = False Then Throw New Exception(String.Concat("File doesn't exist", fileName))
                     oBook = excel.Workbooks.Open(fileName)
-                    If Not GlobalVariables.wb_list.Contains(oBook.Name) Then
+                    If Not GlobalVariables.wb_list.Contains(String.Concat("*/\*", oBook.Name, "- ")) Then
                         GlobalVariables.wb_list = String.Concat(GlobalVariables.wb_list, "*/\*", oBook.Name, "- opened")
                     End If
                 End If
@@ -250,14 +257,14 @@ Partial Public Class ExcelFunctionPlugin : Implements IPluginHandleEvaluation, I
                     Next
                     If open_workbook = True Then
                         oBook = excel.Workbooks(wb_name)
-                        If Not GlobalVariables.wb_list.Contains(oBook.Name) Then
+                        If Not GlobalVariables.wb_list.Contains(String.Concat("*/\*", oBook.Name, "- ")) Then
                             GlobalVariables.wb_list = String.Concat(GlobalVariables.wb_list, "*/\*", oBook.Name, "- connected")
                         End If
 
                     Else
                         If System.IO.File.Exists(fileName) = False Then Throw New Exception(String.Concat("File doesn't exist", fileName))
                         oBook = excel.Workbooks.Open(fileName)
-                        If Not GlobalVariables.wb_list.Contains(oBook.Name) Then
+                        If Not GlobalVariables.wb_list.Contains(String.Concat("*/\*", oBook.Name, "- ")) Then
                             GlobalVariables.wb_list = String.Concat(GlobalVariables.wb_list, "*/\*", oBook.Name, "- opened")
                         End If
 
@@ -266,7 +273,7 @@ Partial Public Class ExcelFunctionPlugin : Implements IPluginHandleEvaluation, I
                     If System.IO.File.Exists(fileName) = False Then Throw New Exception(String.Concat("File doesn't exist", fileName))
                     excel = New Microsoft.Office.Interop.Excel.Application()
                     oBook = excel.Workbooks.Open(fileName)
-                    If Not GlobalVariables.wb_list.Contains(oBook.Name) Then
+                    If Not GlobalVariables.wb_list.Contains(String.Concat("*/\*", oBook.Name, "- ")) Then
                         GlobalVariables.wb_list = String.Concat(GlobalVariables.wb_list, "*/\*", oBook.Name, "- opened")
                     End If
 
@@ -279,7 +286,7 @@ Partial Public Class ExcelFunctionPlugin : Implements IPluginHandleEvaluation, I
             If System.IO.File.Exists(fileName) = False Then Throw New Exception(String.Concat("File doesn't exist", fileName))
             oBook = BindToMoniker(fileName)
             excel = oBook.Parent
-            If Not GlobalVariables.wb_list.Contains(oBook.Name) Then
+            If Not GlobalVariables.wb_list.Contains(String.Concat("*/\*", oBook.Name, "- ")) Then
                 GlobalVariables.wb_list = String.Concat(GlobalVariables.wb_list, "*/\*", oBook.Name, "- opened")
             End If
         End Try
