@@ -4,7 +4,7 @@ Imports System.Windows.Forms
 Imports System.IO
 Imports System.Runtime.InteropServices
 Imports Microsoft.Office.Interop.Excel
-Imports Pngcs
+Imports Hjg.Pngcs
 
 Partial Public Class ExcelFunctionPlugin
     Implements IPluginHandleEvaluation

@@ -4,7 +4,7 @@ Imports SMath.Manager
 Imports SMath.Math.FunctionalAnalysis
 Imports SMath.Units
 Imports System.Xml.XPath
-Imports PngCs
+Imports Hjg.Pngcs
 Imports Microsoft.Office.Interop
 Imports System.Runtime.InteropServices
 

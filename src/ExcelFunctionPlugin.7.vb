@@ -1,6 +1,6 @@
 Imports Microsoft.Office.Interop
 Imports Microsoft.Office.Interop.Excel
-Imports Pngcs
+Imports Hjg.Pngcs
 Imports SMath.Manager
 Imports SMath.Math
 Imports SMath.Math.Numeric
