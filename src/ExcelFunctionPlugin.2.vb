@@ -25,7 +25,6 @@ Partial Public Class ExcelFunctionPlugin
         Dim fname As String
         Dim xlrange As Range
         Dim xlSh As Worksheet
-        Dim sh_name As String
         Dim col_count As Integer
         Dim row_count As Integer
         Dim counter As Integer
@@ -40,7 +39,6 @@ Partial Public Class ExcelFunctionPlugin
         xlApp = Nothing
         xlWb = Nothing
         fname = Path.GetFileName(fileName)
-Dim wb_sheet_list As String = GlobalVariables.wb_list
 
         Try
 

@@ -18,7 +18,6 @@ Partial Public Class ExcelFunctionPlugin
         Dim excelApp As Microsoft.Office.Interop.Excel.Application = Nothing
         Dim workBk As Microsoft.Office.Interop.Excel.Workbook = Nothing
         Dim wb_name As String = IO.Path.GetFileName(fileName)
-        Dim loc_excel_list As String = wb_list
         Dim workSheet As Microsoft.Office.Interop.Excel.Worksheet
         Dim sheetIndex As Integer
         Dim success As Boolean
@@ -253,7 +252,6 @@ Partial Public Class ExcelFunctionPlugin
         Dim excelApp As Microsoft.Office.Interop.Excel.Application = Nothing
         Dim workBk As Microsoft.Office.Interop.Excel.Workbook = Nothing
         Dim wb_name As String = IO.Path.GetFileName(fileName)
-        Dim loc_excel_list As String = wb_list
         Dim sheetIndex As Integer
         Dim excelCells As Microsoft.Office.Interop.Excel.Range
         Try

@@ -27,7 +27,6 @@ Partial Public Class ExcelFunctionPlugin
         Dim ExcelObj As Excel.Application = Nothing
         Dim xlBook As Excel.Workbook = Nothing
         Dim justFileName As String = Path.GetFileName(fileName)
-        Dim dummy As String = wb_list
         Dim newhash As String = Nothing
         Dim oldhash As String = Nothing
 

@@ -16,7 +16,6 @@ Partial Public Class ExcelFunctionPlugin
         Dim eOBJ As Excel.Application = Nothing
         Dim wb As Excel.Workbook = Nothing
         Dim WB_NAME As String = System.IO.Path.GetFileName(fileName)
-        Dim my_wb_list = wb_list
         Dim flag = False
         Try
             If Not excelMain Is Nothing Then

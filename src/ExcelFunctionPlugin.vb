@@ -214,7 +214,6 @@ Partial Public Class ExcelFunctionPlugin : Implements IPluginHandleEvaluation, I
         End If
         Dim excel As Microsoft.Office.Interop.Excel.Application = Nothing
         Dim oBook As Workbook = Nothing
-        Dim wb_list As String = GlobalVariables.wb_list
         Dim wb_name As String = System.IO.Path.GetFileName(fileName)
         Try
 
