@@ -33,14 +33,14 @@ Partial Public Class ExcelFunctionPlugin
 
             ' excel_in receives fixed "no" and "yes" flags here, and only the five worksheet
             ' arguments vary.
-            Dim sheet = "no"
+            Dim connect = "no"
             args(0) = Decision.Preprocessing(args(0), store)
-            Dim filefolder = TermsConverter.ToString(args(0))
-            ' The folder argument only loses its quotes. It is neither decoded nor resolved
-            ' against the worksheet, unlike the workbook path below.
-            filefolder = filefolder.Replace("""", "")
+            Dim save = TermsConverter.ToString(args(0))
+            ' The save flag only loses its quotes. It is neither decoded nor resolved against
+            ' the worksheet, unlike the workbook path below.
+            save = save.Replace("""", "")
 
-            Dim open = "yes"
+            Dim quit = "yes"
             args(1) = Decision.Preprocessing(args(1), store)
             Dim excelFile = TermsConverter.ToString(args(1))
             ' Forward slashes become backslashes here, so the path tests below see "\" separators.
@@ -67,16 +67,16 @@ Partial Public Class ExcelFunctionPlugin
             Dim range = TermsConverter.ToString(args(3))
             range = range.Replace("""", "")
 
-            Dim rowSMath As TNumber
+            Dim dataIN As TNumber
             Try
-                ' If the row argument does not evaluate to a number, the function is reported as
+                ' If the input value does not evaluate to a number, the function is reported as
                 ' not handled instead of raising an error.
-                rowSMath = Decision.NumericCalculation(Entry.Create(args(4)), store)
+                dataIN = Decision.NumericCalculation(Entry.Create(args(4)), store)
             Catch ex As Exception
                 Return False
             End Try
 
-            result = New Term() {New Term(excel_in(sheet, filefolder, open, excelFile, shName, range, rowSMath), TermType.String, 0)}
+            result = New Term() {New Term(excel_in(connect, save, quit, excelFile, shName, range, dataIN), TermType.String, 0)}
             ' Every branch, including the unmatched one, turns alerts back on in the shared Excel
             ' instance before returning, whatever the called helper set.
             If GlobalVariables.excelMain IsNot Nothing Then GlobalVariables.excelMain.DisplayAlerts = True
@@ -84,9 +84,9 @@ Partial Public Class ExcelFunctionPlugin
 
             'Excel_OUT
         ElseIf root.Text = "excel_OUT" And root.ArgsCount = 3 Then
-            Dim print = "no"
-            Dim np = "no"
-            Dim vis = "yes"
+            Dim connect = "no"
+            Dim save = "no"
+            Dim quit = "yes"
             args(0) = Decision.Preprocessing(args(0), store)
             Dim excelFile = TermsConverter.ToString(args(0))
             excelFile = TermsConverter.DecodeText(excelFile.Replace("""", "")).Replace("/", "\")
@@ -108,7 +108,7 @@ Partial Public Class ExcelFunctionPlugin
             range = range.Replace("""", "")
 
             Dim result1 As New List(Of Term)
-            result1 = excel_out(print, np, vis, excelFile, shName, range)
+            result1 = excel_out(connect, save, quit, excelFile, shName, range)
             ' The list returned by excel_out goes through Preprocessing before it becomes the
             ' result.
             result = Decision.Preprocessing(result1.ToArray(), store)
@@ -117,9 +117,9 @@ Partial Public Class ExcelFunctionPlugin
 
             'Excel_IO
         ElseIf root.Text = "excel_IO" And root.ArgsCount = 5 Then
-            Dim vis = "yes"
-            Dim np = "no"
-            Dim print = "no"
+            Dim connect = "yes"
+            Dim save = "no"
+            Dim quit = "no"
             args(0) = Decision.Preprocessing(args(0), store)
             Dim excelFile = TermsConverter.ToString(args(0))
             excelFile = TermsConverter.DecodeText(excelFile.Replace("""", "")).Replace("/", "\")
@@ -140,19 +140,19 @@ Partial Public Class ExcelFunctionPlugin
             Dim range = TermsConverter.ToString(args(2))
             range = range.Replace("""", "")
 
-            Dim rowSMath As TNumber
+            Dim dataIN As TNumber
             Try
-                rowSMath = Decision.NumericCalculation(Entry.Create(args(3)), store)
+                dataIN = Decision.NumericCalculation(Entry.Create(args(3)), store)
             Catch ex As Exception
                 Return False
             End Try
 
             args(4) = Decision.Preprocessing(args(4), store)
-            Dim sheaderf = TermsConverter.ToString(args(4))
-            sheaderf = sheaderf.Replace("""", "")
+            Dim rangeOUT = TermsConverter.ToString(args(4))
+            rangeOUT = rangeOUT.Replace("""", "")
 
             Dim result1 As New List(Of Term)
-            result1 = excel_IO(vis, np, print, excelFile, shName, range, rowSMath, sheaderf)
+            result1 = excel_IO(connect, save, quit, excelFile, shName, range, dataIN, rangeOUT)
             result = Decision.Preprocessing(result1.ToArray(), store)
             If GlobalVariables.excelMain IsNot Nothing Then GlobalVariables.excelMain.DisplayAlerts = True
             Return True
@@ -160,9 +160,9 @@ Partial Public Class ExcelFunctionPlugin
             'excel_PNG
         ElseIf root.Text = "excel_PNG" And root.ArgsCount = 5 Then
 
-            Dim print = "no"
-            Dim np = "no"
-            Dim vis = "yes"
+            Dim connect = "no"
+            Dim save = "no"
+            Dim quit = "yes"
             args(0) = Decision.Preprocessing(args(0), store)
             Dim excelFile = TermsConverter.ToString(args(0))
             excelFile = TermsConverter.DecodeText(excelFile.Replace("""", "")).Replace("/", "\")
@@ -206,29 +206,28 @@ Partial Public Class ExcelFunctionPlugin
             ' else, for example "90.5" or an empty string.
             Dim image_quality = System.Convert.ToInt32(image_quality_text)
 
-            result = New Term() {New Term(excel_img_new(print, np, vis, excelFile, shName, range, path1, image_quality), TermType.String, 0)}
+            result = New Term() {New Term(excel_img_new(connect, save, quit, excelFile, shName, range, path1, image_quality), TermType.String, 0)}
             If GlobalVariables.excelMain IsNot Nothing Then GlobalVariables.excelMain.DisplayAlerts = True
             Return True
 
             'excel_EMF
         ElseIf root.Text = "excel_EMF" And root.ArgsCount = 4 Then
-            Dim print = "no"
-            Dim np = "no"
-            Dim vis = "yes"
+            Dim connect = "no"
+            Dim save = "no"
+            Dim quit = "yes"
 
             args(0) = Decision.Preprocessing(args(0), store)
             Dim smath_file = store.FileName
-            ' In excel_EMF the first argument is the image path, and there is no workbook path
-            ' argument at all. A relative path with an unsaved worksheet stays relative here
-            ' instead of raising an error.
-            Dim path_png = TermsConverter.ToString(args(0))
-            path_png = TermsConverter.DecodeText(path_png.Replace("""", "")).Replace("/", "\")
-            If path_png.Contains(":\") Then
-                path_png = path_png
-            ElseIf path_png.Contains(":/") Then
-                path_png = path_png
+            ' In excel_EMF there is no image path argument. A relative workbook path with an
+            ' unsaved worksheet stays relative, as in the other functions.
+            Dim excelFile = TermsConverter.ToString(args(0))
+            excelFile = TermsConverter.DecodeText(excelFile.Replace("""", "")).Replace("/", "\")
+            If excelFile.Contains(":\") Then
+                excelFile = excelFile
+            ElseIf excelFile.Contains(":/") Then
+                excelFile = excelFile
             ElseIf File.Exists(store.FileName) = True Then
-                path_png = Path.GetDirectoryName(smath_file) & "\" & path_png
+                excelFile = Path.GetDirectoryName(smath_file) & "\" & excelFile
             End If
 
             args(1) = Decision.Preprocessing(args(1), store)
@@ -243,16 +242,16 @@ Partial Public Class ExcelFunctionPlugin
             image_quality_text = image_quality_text.Replace("""", "")
             Dim image_quality = System.Convert.ToInt32(image_quality_text)
 
-            result = New Term() {New Term(excel_clipboard(print, np, vis, path_png, smath_shname, smath_range, image_quality), TermType.String, 0)}
+            result = New Term() {New Term(excel_clipboard(connect, save, quit, excelFile, smath_shname, smath_range, image_quality), TermType.String, 0)}
             If GlobalVariables.excelMain IsNot Nothing Then GlobalVariables.excelMain.DisplayAlerts = True
             Return True
 
             'excel_PNGv0
         ElseIf root.Text = "excel_PNGv0" And root.ArgsCount = 4 Then
 
-            Dim print = "no"
-            Dim np = "no"
-            Dim vis = "yes"
+            Dim connect = "no"
+            Dim save = "no"
+            Dim quit = "yes"
             args(0) = Decision.Preprocessing(args(0), store)
             Dim excelFile = TermsConverter.ToString(args(0))
             excelFile = TermsConverter.DecodeText(excelFile.Replace("""", "")).Replace("/", "\")
@@ -286,16 +285,16 @@ Partial Public Class ExcelFunctionPlugin
                 Throw New Exception("Specify the path to PNG - save SMath workbook? " & path1)
             End If
 
-            result = New Term() {New Term(excel_img(print, np, vis, excelFile, shName, range, path1), TermType.String, 0)}
+            result = New Term() {New Term(excel_img(connect, save, quit, excelFile, shName, range, path1), TermType.String, 0)}
             If GlobalVariables.excelMain IsNot Nothing Then GlobalVariables.excelMain.DisplayAlerts = True
             Return True
 
             'excel_PNGv2
         ElseIf root.Text = "excel_PNGv2" And root.ArgsCount = 4 Then
 
-            Dim print = "no"
-            Dim np = "no"
-            Dim vis = "yes"
+            Dim connect = "no"
+            Dim save = "no"
+            Dim quit = "yes"
             args(0) = Decision.Preprocessing(args(0), store)
             Dim excelFile = TermsConverter.ToString(args(0))
             excelFile = TermsConverter.DecodeText(excelFile.Replace("""", "")).Replace("/", "\")
@@ -331,7 +330,7 @@ Partial Public Class ExcelFunctionPlugin
 
             ' This branch differs from excel_PNGv0 only in calling excel_img_hash instead of
             ' excel_img.
-            result = New Term() {New Term(excel_img_hash(print, np, vis, excelFile, shName, range, path1), TermType.String, 0)}
+            result = New Term() {New Term(excel_img_hash(connect, save, quit, excelFile, shName, range, path1), TermType.String, 0)}
             If GlobalVariables.excelMain IsNot Nothing Then GlobalVariables.excelMain.DisplayAlerts = True
             Return True
 
@@ -346,15 +345,15 @@ Partial Public Class ExcelFunctionPlugin
 
             'excel_QUIT
         ElseIf root.Type = TermType.Function And root.Text = "excel_QUIT" And root.ArgsCount = 3 Then
-            Dim vis = "yes"
-            Dim np = "no"
+            Dim connect = "yes"
+            Dim save = "no"
             args(0) = Decision.Preprocessing(args(0), store)
-            Dim pPrint = TermsConverter.ToString(args(0))
-            pPrint = pPrint.Replace("""", "")
+            Dim close = TermsConverter.ToString(args(0))
+            close = close.Replace("""", "")
 
             args(1) = Decision.Preprocessing(args(1), store)
-            Dim pPmode = TermsConverter.ToString(args(1))
-            pPmode = pPmode.Replace("""", "")
+            Dim quit = TermsConverter.ToString(args(1))
+            quit = quit.Replace("""", "")
 
             args(2) = Decision.Preprocessing(args(2), store)
             Dim excelFile = TermsConverter.ToString(args(2))
@@ -369,7 +368,7 @@ Partial Public Class ExcelFunctionPlugin
                 excelFile = Path.GetDirectoryName(smath_file) & "\" & excelFile
             End If
 
-            result = New Term() {New Term(excel_QUIT(vis, np, pPrint, pPmode, excelFile), TermType.String, 0)}
+            result = New Term() {New Term(excel_QUIT(connect, save, close, quit, excelFile), TermType.String, 0)}
             If GlobalVariables.excelMain IsNot Nothing Then GlobalVariables.excelMain.DisplayAlerts = True
             Return True
 
