@@ -381,9 +381,9 @@ Partial Public Class ExcelFunctionPlugin
                 excelCells = copyState.Sheet.Range(copyState.RangeAddress)
                 copyState.Sheet.Activate()
 
-                ' These are the range size in cells; "B2:D5" gives a width of 3 and a height of 4.
-                copyState.ReferenceWidth = excelCells.Columns.Count
-                copyState.ReferenceHeight = excelCells.Rows.Count
+                ' These are the range size in cells; "B2:D5" gives 3 columns and 4 rows.
+                copyState.ColumnCount = excelCells.Columns.Count
+                copyState.RowCount = excelCells.Rows.Count
                 copyState.ColumnOffset = 0
                 copyState.Attempts = 0
                 copyState.Copied = False
@@ -396,8 +396,8 @@ Partial Public Class ExcelFunctionPlugin
 
 
                 copyState.ColumnOffset = 0
-                copyState.ReferenceWidth = 0
-                copyState.ReferenceHeight = 0
+                copyState.ColumnCount = 0
+                copyState.RowCount = 0
                 copyState.Copied = False
                 excelApp = Nothing
                 excelCells = Nothing
@@ -425,14 +425,14 @@ Partial Public Class ExcelFunctionPlugin
     Private Function excel_img_new(ByVal connect As String, ByVal save As String, ByVal quit As String, ByVal fileName As String, ByVal sheetName As String, ByVal rangeOUT As String, ByVal pathOUT As String, ByVal RenderOption As Integer) As String
         Dim exportState As New ExportState(Nothing)
         exportState.RangeAddress = rangeOUT
-        exportState.Key = pathOUT
+        exportState.OutputPath = pathOUT
         exportState.Mode = RenderOption
-        exportState.Dpi = 11
+        exportState.FontSize = 11
         If ((exportState.Mode > 3) And (exportState.Mode < 303)) Then
-            exportState.Dpi = exportState.Mode
+            exportState.FontSize = exportState.Mode
             exportState.Mode = 2
         ElseIf (exportState.Mode > 303) Then
-            exportState.Dpi = exportState.Mode - 300
+            exportState.FontSize = exportState.Mode - 300
             exportState.Mode = 3
         End If
         initEXCEL()
@@ -569,8 +569,8 @@ Partial Public Class ExcelFunctionPlugin
                 excelCells = exportState.Sheet.Range(exportState.RangeAddress)
                 exportState.Sheet.Activate()
 
-                exportState.BaseColumnWidth = excelCells.Columns.Count
-                exportState.BaseRowHeight = excelCells.Rows.Count
+                exportState.ColumnCount = excelCells.Columns.Count
+                exportState.RowCount = excelCells.Rows.Count
                 exportState.ColumnIndex = 0
                 exportState.Attempts = 0
                 exportState.Copied = False

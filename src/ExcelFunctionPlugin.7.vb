@@ -429,8 +429,8 @@ Partial Public Class ExcelFunctionPlugin
         Public Copied As Boolean
         Public Descriptor As String
         Public FontSize As Integer
-        Public ReferenceWidth As Integer
-        Public ReferenceHeight As Integer
+        Public ColumnCount As Integer
+        Public RowCount As Integer
         Public ColumnOffset As Integer
 
         Public Sub New(ByVal other As ClipboardCopyState)
@@ -442,8 +442,8 @@ Partial Public Class ExcelFunctionPlugin
                 Copied = other.Copied
                 Descriptor = other.Descriptor
                 FontSize = other.FontSize
-                ReferenceWidth = other.ReferenceWidth
-                ReferenceHeight = other.ReferenceHeight
+                ColumnCount = other.ColumnCount
+                RowCount = other.RowCount
                 ColumnOffset = other.ColumnOffset
             End If
         End Sub
@@ -490,13 +490,13 @@ Partial Public Class ExcelFunctionPlugin
                 Descriptor = Descriptor & "|RangeXY#" & rangeWidth.ToString() & "#" & rangeHeight.ToString()
                 Dim imageWidth As Integer = rangeWidth
                 Dim imageHeight As Integer = rangeHeight
-                ' The margins scale the range size by the reference size. For example, width 400
-                ' with ReferenceWidth 10 gives emfX = round(0.75 * 40) = 30, and height 200 with
-                ' ReferenceHeight 20 gives emfY = 10, so bgdXY is "430#210". A ReferenceWidth or
-                ' ReferenceHeight of zero gives an infinite quotient, and Convert.ToInt32 throws
+                ' The margins come from the average cell size. For example, width 400
+                ' with ColumnCount 10 gives emfX = round(0.75 * 40) = 30, and height 200 with
+                ' RowCount 20 gives emfY = 10, so bgdXY is "430#210". A ColumnCount or
+                ' RowCount of zero gives an infinite quotient, and Convert.ToInt32 throws
                 ' an OverflowException.
-                Dim emfX As Integer = Convert.ToInt32(0.75 * (imageWidth / ReferenceWidth))
-                Dim emfY As Integer = Convert.ToInt32(1.0 * (imageHeight / ReferenceHeight))
+                Dim emfX As Integer = Convert.ToInt32(0.75 * (imageWidth / ColumnCount))
+                Dim emfY As Integer = Convert.ToInt32(1.0 * (imageHeight / RowCount))
                 Descriptor = Descriptor & "|bgdXY#" & (imageWidth + emfX).ToString() & "#" & (imageHeight + emfY).ToString()
                 Descriptor = Descriptor & "|emfXY#" & emfX.ToString() & "#" & emfY.ToString()
                 ' "/" on integers yields a Double, so an odd margin produces a half, as in emfY 11
@@ -556,11 +556,11 @@ Partial Public Class ExcelFunctionPlugin
         Public RangeAddress As String
         Public Copied As Boolean
         Public Mode As Integer
-        Public Key As String
+        Public OutputPath As String
         Public CapturedImage As System.Drawing.Image
-        Public BaseColumnWidth As Integer
-        Public BaseRowHeight As Integer
-        Public Dpi As Integer
+        Public ColumnCount As Integer
+        Public RowCount As Integer
+        Public FontSize As Integer
         Public ColumnIndex As Integer
         Public Done As Boolean
 
@@ -575,11 +575,11 @@ Partial Public Class ExcelFunctionPlugin
                 RangeAddress = other.RangeAddress
                 Copied = other.Copied
                 Mode = other.Mode
-                Key = other.Key
+                OutputPath = other.OutputPath
                 CapturedImage = other.CapturedImage
-                BaseColumnWidth = other.BaseColumnWidth
-                BaseRowHeight = other.BaseRowHeight
-                Dpi = other.Dpi
+                ColumnCount = other.ColumnCount
+                RowCount = other.RowCount
+                FontSize = other.FontSize
                 ColumnIndex = other.ColumnIndex
                 Done = other.Done
             End If

@@ -87,7 +87,7 @@ Partial Public Class ExcelFunctionPlugin
                         End If
 
                         If Mode = 0 Or Mode = 1 Then
-                           outImage.Save(Key, ImageFormat.Png)
+                           outImage.Save(OutputPath, ImageFormat.Png)
                         ElseIf Mode = 2 Or Mode = 3 Then
                            'Frame the picture with row numbers and column letters
                            CapturedImage = outImage
@@ -101,16 +101,16 @@ Partial Public Class ExcelFunctionPlugin
                            Dim imageWidth As Integer = Convert.ToInt32(CapturedImage.Width)
                            Dim imageHeight As Integer = Convert.ToInt32(CapturedImage.Height)
                            ' Convert.ToInt32 rounds halves to even. A 600 px image with
-                           ' BaseColumnWidth 100 gives 0.75 × 6 = 4.5, which becomes 4.
-                           Dim headerWidth As Integer = Convert.ToInt32(0.75 * (imageWidth / BaseColumnWidth))
-                           Dim headerHeight As Integer = Convert.ToInt32(1 * (imageHeight / BaseRowHeight))
+                           ' ColumnCount 100 gives 0.75 × 6 = 4.5, which becomes 4.
+                           Dim headerWidth As Integer = Convert.ToInt32(0.75 * (imageWidth / ColumnCount))
+                           Dim headerHeight As Integer = Convert.ToInt32(1 * (imageHeight / RowCount))
                            Dim sourceImage As Image = CapturedImage
-                           Using framedImage As Image = New Bitmap(imageWidth + headerWidth, imageHeight + headerHeight), framedGraphics As Graphics = Graphics.FromImage(framedImage), headingFont As New Font("Times New Roman", Dpi * scale), centerFormat As New StringFormat()
+                           Using framedImage As Image = New Bitmap(imageWidth + headerWidth, imageHeight + headerHeight), framedGraphics As Graphics = Graphics.FromImage(framedImage), headingFont As New Font("Times New Roman", FontSize * scale), centerFormat As New StringFormat()
                               framedGraphics.Clear(Color.White)
                               framedGraphics.DrawImage(sourceImage, New Point(headerWidth, headerHeight))
                               centerFormat.LineAlignment = StringAlignment.Center
                               centerFormat.Alignment = StringAlignment.Center
-                              ' The em size is Dpi × 3 points.
+                              ' The em size is FontSize × 3 points.
                               framedGraphics.DrawString("R\C", headingFont, Brushes.Black, New PointF(CSng(headerWidth / 2), CSng(headerHeight / 2)), centerFormat)
 
                               'Column headers
@@ -158,7 +158,7 @@ Partial Public Class ExcelFunctionPlugin
                               Next
 
                               ' Saved inside the Using while the Graphics is still alive.
-                              framedImage.Save(Key, ImageFormat.Png)
+                              framedImage.Save(OutputPath, ImageFormat.Png)
                            End Using
                         Else
                            ' Reached only for modes outside 0 to 3, after rendering, so no file
