@@ -16,7 +16,7 @@ Partial Public Class ExcelFunctionPlugin
     ''' </summary>
     Private Function excel_IO(ByVal connect As String, ByVal save As String, ByVal quit As String, ByVal fileName As String, ByVal sheetName As String, ByVal cellIN As String, ByVal dataIN As TNumber, ByVal rangeOUT As String) As List(Of Term)
         initEXCEL()
-        Dim b(,) As Object
+        Dim finalArray(,) As Object
         ' A matrix becomes a 2D formula array of the same shape, so it can be assigned to the
         ' target range in one call.
         If TypeOf dataIN.obj Is TMatrix Then
@@ -24,7 +24,7 @@ Partial Public Class ExcelFunctionPlugin
             Dim TM As TMatrix = dataIN
             Dim ColumnCount As Integer = TM.unit.GetLength(1)
             Dim RowCount As Integer = TM.unit.GetLength(0)
-            ReDim b(RowCount - 1, ColumnCount - 1)
+            ReDim finalArray(RowCount - 1, ColumnCount - 1)
 
             For i As Integer = 0 To RowCount - 1
                 For j As Integer = 0 To ColumnCount - 1
@@ -33,18 +33,18 @@ Partial Public Class ExcelFunctionPlugin
                     If Double.TryParse(cellDATA, val) Then
                         ' Numbers are written as formulas with the decimal symbol switched to
                         ' Excel's. For example, "1.5" becomes "=1,5" when Excel uses a comma.
-                        b(i, j) = "=" & cellDATA.Replace(GlobalProfile.DecimalSymbolStandard, GlobalVariables.excelMain.DecimalSeparator)
+                        finalArray(i, j) = "=" & cellDATA.Replace(GlobalProfile.DecimalSymbolStandard, GlobalVariables.excelMain.DecimalSeparator)
                     ElseIf cellDATA.StartsWith("""") Then
                         ' Quoted input is written as literal text with its quotes stripped.
-                        b(i, j) = cellDATA.Replace("""", "")
+                        finalArray(i, j) = cellDATA.Replace("""", "")
                     ElseIf cellDATA.Contains("*'") Then
                         ' Values containing "*'" are written without a leading "=", so Excel does
                         ' not evaluate them.
-                        b(i, j) = cellDATA.Replace("""", "″").Replace("{", "(").Replace("}", ")").Replace(GlobalProfile.DecimalSymbolStandard, GlobalVariables.excelMain.DecimalSeparator)
+                        finalArray(i, j) = cellDATA.Replace("""", "″").Replace("{", "(").Replace("}", ")").Replace(GlobalProfile.DecimalSymbolStandard, GlobalVariables.excelMain.DecimalSeparator)
                     Else
                         ' Anything else is treated as a formula. Braces become parentheses, and
                         ' double quotes become ″ so they cannot end an Excel string.
-                        b(i, j) = "=" & cellDATA.Replace("""", "″").Replace("{", "(").Replace("}", ")").Replace(GlobalProfile.DecimalSymbolStandard, GlobalVariables.excelMain.DecimalSeparator)
+                        finalArray(i, j) = "=" & cellDATA.Replace("""", "″").Replace("{", "(").Replace("}", ")").Replace(GlobalProfile.DecimalSymbolStandard, GlobalVariables.excelMain.DecimalSeparator)
                     End If
 
                 Next
@@ -52,19 +52,19 @@ Partial Public Class ExcelFunctionPlugin
         Else
             Dim cellDATA As String = dataIN.obj.ToString
 
-            ReDim b(0, 0)
+            ReDim finalArray(0, 0)
             Dim val As Decimal
             If Decimal.TryParse(cellDATA, val) Then
 
-                b(0, 0) = "=" & cellDATA.Replace(GlobalProfile.DecimalSymbolStandard, GlobalVariables.excelMain.DecimalSeparator)
+                finalArray(0, 0) = "=" & cellDATA.Replace(GlobalProfile.DecimalSymbolStandard, GlobalVariables.excelMain.DecimalSeparator)
             ElseIf cellDATA.StartsWith("""") Then
-                b(0, 0) = cellDATA.Replace("""", "")
+                finalArray(0, 0) = cellDATA.Replace("""", "")
 
             ElseIf cellDATA.Contains("*'") Then
-                b(0, 0) = cellDATA.Replace("""", "″").Replace("{", "(").Replace("}", ")").Replace(GlobalProfile.DecimalSymbolStandard, GlobalVariables.excelMain.DecimalSeparator)
+                finalArray(0, 0) = cellDATA.Replace("""", "″").Replace("{", "(").Replace("}", ")").Replace(GlobalProfile.DecimalSymbolStandard, GlobalVariables.excelMain.DecimalSeparator)
 
             Else
-                b(0, 0) = "=" & cellDATA.Replace("""", "″").Replace("{", "(").Replace("}", ")").Replace(GlobalProfile.DecimalSymbolStandard, GlobalVariables.excelMain.DecimalSeparator)
+                finalArray(0, 0) = "=" & cellDATA.Replace("""", "″").Replace("{", "(").Replace("}", ")").Replace(GlobalProfile.DecimalSymbolStandard, GlobalVariables.excelMain.DecimalSeparator)
             End If
 
         End If
@@ -196,20 +196,20 @@ Partial Public Class ExcelFunctionPlugin
 
         ' cellIN is the top-left corner, and the range grows to the array's size so the whole
         ' array is written at once.
-        EX_WS.Range(cellIN).Resize(b.GetLength(0), b.GetLength(1)).Formula = b
+        EX_WS.Range(cellIN).Resize(finalArray.GetLength(0), finalArray.GetLength(1)).Formula = finalArray
 
-        Dim rgIN As Microsoft.Office.Interop.Excel.Range = EX_WS.Range(rangeOUT)
+        Dim rgOUT As Microsoft.Office.Interop.Excel.Range = EX_WS.Range(rangeOUT)
 
-        Dim rgin_columns_count As Integer = rgIN.Columns.Count
-        Dim rgin_rows_count As Integer = rgIN.Rows.Count
-        Dim terms_Counter As Integer = rgin_columns_count * rgin_rows_count
+        Dim rgout_columns_count As Integer = rgOUT.Columns.Count
+        Dim rgout_rows_count As Integer = rgOUT.Rows.Count
+        Dim terms_Counter As Integer = rgout_columns_count * rgout_rows_count
         ' Range.Value gives a 1-based 2D array for several cells but a bare value for one cell.
         ' The single value is placed at (1,1) so the loop below can index both cases the same way.
-        Dim read_data(rgin_rows_count, rgin_columns_count) As Object
+        Dim read_data(rgout_rows_count, rgout_columns_count) As Object
         If terms_Counter > 1 Then
-            read_data = rgIN.Value
+            read_data = rgOUT.Value
         Else
-            read_data(1, 1) = rgIN.Value
+            read_data(1, 1) = rgOUT.Value
         End If
         Dim term_obj As String = ""
         Dim d_out() As String = New String(terms_Counter - 1) {}
@@ -220,8 +220,8 @@ Partial Public Class ExcelFunctionPlugin
             If counter_out < terms_Counter Then
                 ' Row-major position: with 3 columns, counter 7 gives row i=2 and column k=1,
                 ' which is read_data(3,2).
-                Dim k As Integer = CInt(counter_out - Fix(counter_out / rgin_columns_count) * rgin_columns_count)
-                Dim i As Integer = counter_out \ rgin_columns_count
+                Dim k As Integer = CInt(counter_out - Fix(counter_out / rgout_columns_count) * rgout_columns_count)
+                Dim i As Integer = counter_out \ rgout_columns_count
                 ' Empty cells are returned as 0.
                 If read_data(i + 1, k + 1) = Nothing Then
                     d_out(counter_out) = "0"
@@ -306,9 +306,9 @@ Partial Public Class ExcelFunctionPlugin
         ' For more than one cell, the row count, the column count and a mat call taking 2 +
         ' rows*cols arguments are appended. These turn the values into a rows-by-columns matrix.
         If counter_out > 1 Then
-            listRetT.AddRange(TermsConverter.ToTerms(rgin_rows_count.ToString))
-            listRetT.AddRange(TermsConverter.ToTerms(rgin_columns_count.ToString))
-            listRetT.Add(New Term(SMath.Manager.Functions.Mat, TermType.Function, 2 + (rgin_columns_count * rgin_rows_count)))
+            listRetT.AddRange(TermsConverter.ToTerms(rgout_rows_count.ToString))
+            listRetT.AddRange(TermsConverter.ToTerms(rgout_columns_count.ToString))
+            listRetT.Add(New Term(SMath.Manager.Functions.Mat, TermType.Function, 2 + (rgout_columns_count * rgout_rows_count)))
 
         End If
 

@@ -138,7 +138,7 @@ Partial Public Class ExcelFunctionPlugin
         End If
 
         Dim xlSheet As Excel.Worksheet = Nothing
-        Dim intName As Integer
+        Dim sheetIndex As Integer
         ' A quoted sheet name is matched by exact name. Otherwise the value must be a 1-based
         ' index within the worksheet count.
         If sheetName.StartsWith("""") And sheetName.EndsWith("""") Then
@@ -149,8 +149,8 @@ Partial Public Class ExcelFunctionPlugin
                 End If
             Next
         Else
-            If Integer.TryParse(sheetName, intName) And intName > 0 And intName <= xlBook.Worksheets.Count Then
-                xlSheet = xlBook.Worksheets(intName)
+            If Integer.TryParse(sheetName, sheetIndex) And sheetIndex > 0 And sheetIndex <= xlBook.Worksheets.Count Then
+                xlSheet = xlBook.Worksheets(sheetIndex)
             End If
         End If
 
@@ -351,7 +351,7 @@ Partial Public Class ExcelFunctionPlugin
             xlBook = Nothing
             justFileName = Nothing
             xlSheet = Nothing
-            intName = Nothing
+            sheetIndex = Nothing
             columns_count = Nothing
             rows_count = Nothing
             range_array = Nothing

@@ -22,8 +22,8 @@ Partial Public Class ExcelFunctionPlugin
                 eOBJ = excelMain
                 ' Matches on file name only, so an open workbook with the same name from another
                 ' folder is reused.
-                For Each ws In eOBJ.Workbooks
-                    If ws.Name = WB_NAME Then
+                For Each book In eOBJ.Workbooks
+                    If book.Name = WB_NAME Then
                         flag = True
                         Exit For
                     End If
@@ -49,8 +49,8 @@ Partial Public Class ExcelFunctionPlugin
                 ' exists.
                 If Process.GetProcessesByName("Excel").GetLength(0) > 0 Then
                     eOBJ = CType(GetObject(, "Excel.Application"), Excel.Application)
-                    For Each ws In eOBJ.Workbooks
-                        If ws.Name = WB_NAME Then
+                    For Each book In eOBJ.Workbooks
+                        If book.Name = WB_NAME Then
                             flag = True
                             Exit For
                         End If

@@ -49,10 +49,10 @@ Partial Public Class ExcelFunctionPlugin : Implements IPluginHandleEvaluation, I
 
 
                     Dim wb_list As String = GlobalVariables.wb_list
-                    Dim obey As Microsoft.Office.Interop.Excel.Workbooks = eapp.Workbooks
+                    Dim books As Microsoft.Office.Interop.Excel.Workbooks = eapp.Workbooks
                     Dim wb As Workbook
 
-                    For Each wb In obey
+                    For Each wb In books
                         Dim wb_name As String = wb.Name
                         ' Workbooks the add-in opened itself are closed and saved, and workbooks
                         ' that were already open when it attached are only saved, so the user's
@@ -71,7 +71,7 @@ Partial Public Class ExcelFunctionPlugin : Implements IPluginHandleEvaluation, I
 
                     eapp = Nothing
                     wb = Nothing
-                    obey = Nothing
+                    books = Nothing
                     wb_list = Nothing
                     GlobalVariables.wb_list = Nothing
                     GlobalVariables.excelMain = Nothing
@@ -178,19 +178,19 @@ Partial Public Class ExcelFunctionPlugin : Implements IPluginHandleEvaluation, I
             ReDim finalArray(rows - 1, cols - 1) ' resize temporary Array filevariable for filling it with input values
             For i As Integer = 0 To rows - 1 ' Fill Excel variable
                 For j As Integer = 0 To cols - 1
-                    Dim asdf As String = tmpDataIN.unit(i, j).obj.ToString
+                    Dim cellText As String = tmpDataIN.unit(i, j).obj.ToString
                     Dim tmpDbl As Double
                     ' Numbers become formulas with the worksheet's decimal symbol swapped for the
                     ' spreadsheet's separator, so "1.5" becomes "=1,5" when the spreadsheet uses a
                     ' comma.
-                    If Double.TryParse(asdf, tmpDbl) Then
-                        finalArray(i, j) = "=" & asdf.Replace(GlobalProfile.DecimalSymbolStandard, GlobalVariables.excelMain.DecimalSeparator)
-                    ElseIf asdf.StartsWith(Chr(34)) Then
-                        finalArray(i, j) = asdf.Replace(Chr(34), "")
-                    ElseIf asdf.Contains("*'") Then
-                        finalArray(i, j) = asdf.Replace(Chr(34), "″").Replace("{", "(").Replace("}", ")").Replace(GlobalProfile.DecimalSymbolStandard, GlobalVariables.excelMain.DecimalSeparator)
+                    If Double.TryParse(cellText, tmpDbl) Then
+                        finalArray(i, j) = "=" & cellText.Replace(GlobalProfile.DecimalSymbolStandard, GlobalVariables.excelMain.DecimalSeparator)
+                    ElseIf cellText.StartsWith(Chr(34)) Then
+                        finalArray(i, j) = cellText.Replace(Chr(34), "")
+                    ElseIf cellText.Contains("*'") Then
+                        finalArray(i, j) = cellText.Replace(Chr(34), "″").Replace("{", "(").Replace("}", ")").Replace(GlobalProfile.DecimalSymbolStandard, GlobalVariables.excelMain.DecimalSeparator)
                     Else
-                        finalArray(i, j) = "=" & asdf.Replace(Chr(34), "″").Replace("{", "(").Replace("}", ")").Replace(GlobalProfile.DecimalSymbolStandard, GlobalVariables.excelMain.DecimalSeparator)
+                        finalArray(i, j) = "=" & cellText.Replace(Chr(34), "″").Replace("{", "(").Replace("}", ")").Replace(GlobalProfile.DecimalSymbolStandard, GlobalVariables.excelMain.DecimalSeparator)
                     End If
                 Next
             Next

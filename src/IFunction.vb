@@ -8,7 +8,7 @@ Public Interface IFunction
 
    Function GetTermInfo(ByVal lang As String) As SMath.Manager.TermInfo
 
-   Function TryEvaluateExpression(ByVal value As SMath.Manager.Entry, ByVal ontext As SMath.Math.Store, ByRef result As SMath.Manager.Entry) As Boolean
+   Function TryEvaluateExpression(ByVal value As SMath.Manager.Entry, ByVal context As SMath.Math.Store, ByRef result As SMath.Manager.Entry) As Boolean
 
    ''' <summary>
    ''' Returns False when this function does not handle the term.
