@@ -18,8 +18,6 @@ Public Class Plugin
 
    'Plugin implementation in managed code
 
-   Public Delegate Function Func(Of TArg0, TResult)(ByVal arg0 As TArg0) As TResult
-
    Public Shared ExcelApp As Excel.Application
    Private Shared _terms As SMath.Manager.TermInfo()                   'hold the function terms
    Private Shared _functions As List(Of IFunction) 'holds the functions to add to SMath
