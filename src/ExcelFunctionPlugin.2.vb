@@ -165,8 +165,8 @@ Partial Public Class ExcelFunctionPlugin
             If i < counter Then
                 ' The flat index maps to the cell in row order. For example, with col_count = 3, i
                 ' = 4 gives r = 1 and c = 1, which reads values(2,2).
-                Dim c As Integer = i - Fix(i / col_count) * col_count 'jk(1)
-                Dim r As Integer = i \ col_count 'jk(0)
+                Dim c As Integer = i - Fix(i / col_count) * col_count
+                Dim r As Integer = i \ col_count
                 ' An empty cell becomes 0.
                 If values(r + 1, c + 1) = Nothing Then
                     s(i) = "0"

@@ -228,9 +228,9 @@ Partial Public Class ExcelFunctionPlugin
             ' 100 failures the copy is abandoned with an exception.
             Do While (Not successCopy AndAlso poller.WaitTicks <= 100)
                 Try
-                    ' Das obtenir la range sur la feuille qui devra etre copiee sur l'image
+                    ' Selects the range that goes into the image.
                     xlSheet.Range(rangeOUT).Select()
-                    ' L'appel a la fonction qui cree l'image de la range selectionee sm able
+                    ' Copies the selected range as a picture.
                     xlSheet.Range(rangeOUT).CopyPicture(Excel.XlPictureAppearance.xlScreen, Excel.XlCopyPictureFormat.xlBitmap)
                     successCopy = True
                 Catch ex As Exception
