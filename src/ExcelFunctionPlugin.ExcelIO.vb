@@ -91,7 +91,7 @@ Partial Public Class ExcelFunctionPlugin
                 Next
 
                 If check = True Then
-                    EX_WB = CType(appExcel.Workbooks(b_name), Microsoft.Office.Interop.Excel.Workbook)
+                    EX_WB = appExcel.Workbooks(b_name)
                     If GlobalVariables.wb_list.Contains("*/\*" & EX_WB.Name & "- ") = False Then
                         GlobalVariables.wb_list = GlobalVariables.wb_list & "*/\*" & EX_WB.Name & "- connected"
                     End If
@@ -117,7 +117,7 @@ Partial Public Class ExcelFunctionPlugin
                     Next
 
                     If check = True Then
-                        EX_WB = CType(appExcel.Workbooks(b_name), Microsoft.Office.Interop.Excel.Workbook)
+                        EX_WB = appExcel.Workbooks(b_name)
                         If GlobalVariables.wb_list.Contains("*/\*" & EX_WB.Name & "- ") = False Then
                             GlobalVariables.wb_list = GlobalVariables.wb_list & "*/\*" & EX_WB.Name & "- connected"
                         End If

@@ -263,8 +263,8 @@ Partial Public Class ExcelFunctionPlugin
             Dim width = Convert.ToInt32(xlSheet.Range(rangeOUT).Width)
             Dim height = Convert.ToInt32(xlSheet.Range(rangeOUT).Height)
 
-            Dim imwidth = Convert.ToInt32(poller.ClipboardImage.Width)
-            Dim imheight = Convert.ToInt32(poller.ClipboardImage.Height)
+            Dim imwidth = poller.ClipboardImage.Width
+            Dim imheight = poller.ClipboardImage.Height
 
             ' The margin holds the headings. It is 0.75 of the average column width on the left
             ' and one average row height on top. For example, a 400 px wide image over 4 columns

@@ -98,8 +98,8 @@ Partial Public Class ExcelFunctionPlugin
                            Dim firstColumn As Integer = Sheet.Range(firstCell).Column
                            Dim rangeWidth As Integer = Convert.ToInt32(Sheet.Range(RangeAddress).Width)
                            Dim rangeHeight As Integer = Convert.ToInt32(Sheet.Range(RangeAddress).Height)
-                           Dim imageWidth As Integer = Convert.ToInt32(CapturedImage.Width)
-                           Dim imageHeight As Integer = Convert.ToInt32(CapturedImage.Height)
+                           Dim imageWidth As Integer = CapturedImage.Width
+                           Dim imageHeight As Integer = CapturedImage.Height
                            ' Convert.ToInt32 rounds halves to even. A 600 px image with
                            ' ColumnCount 100 gives 0.75 × 6 = 4.5, which becomes 4.
                            Dim headerWidth As Integer = Convert.ToInt32(0.75 * (imageWidth / ColumnCount))
